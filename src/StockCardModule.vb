@@ -94,7 +94,7 @@ Public Class StockCardModule
         If displayStockForm = 1 Then
             ' Only display form 1 adds a second column for receipts from shops next to this
             ' transfer group; other forms use 0 here.
-            shopMappingDocTypeGrouping = StockcardSQL.GetTransferDocumentTypeGroupIDForTelralixForm(dbUtil, docConn)
+            shopMappingDocTypeGrouping = StockcardSQL.GetTransferDocumentTypeGroupIDForDoroForm(dbUtil, docConn)
         Else
             shopMappingDocTypeGrouping = 0
         End If

@@ -1179,7 +1179,7 @@ Class StockcardSQL
                 ByVal orderMat As Integer, _
                 ByVal viewAtDate As Date, _
                 ByVal EnableDocGroupSetting As Boolean, _
-                ByVal lessThanAmountType As ReturnLessThanMinimumStockType, _
+                ByVal lessThanAmountType As StockCardModule.ReturnLessThanMinimumStockType, _
                 ByRef dtMaterialUnit As DataTable) As DataTable
         Dim strSql, strOrderingGroup As String
         Dim vDT, vDTStockCount As DataTable
@@ -1349,13 +1349,13 @@ Class StockcardSQL
 
         If intMinimumStockGroupID = -1 Then
             Select Case lessThanAmountType
-                Case ReturnLessThanMinimumStockType.LessThanMinimumStockAmount
+                Case StockCardModule.ReturnLessThanMinimumStockType.LessThanMinimumStockAmount
                     strHaving = " AND m.MinimumStock > sv.CurrentAmount "
-                Case ReturnLessThanMinimumStockType.LessOrEqualMinimumStockAmount
+                Case StockCardModule.ReturnLessThanMinimumStockType.LessOrEqualMinimumStockAmount
                     strHaving = " AND m.MinimumStock >= sv.CurrentAmount "
-                Case ReturnLessThanMinimumStockType.LessThanZeroAmount
+                Case StockCardModule.ReturnLessThanMinimumStockType.LessThanZeroAmount
                     strHaving = " AND sv.CurrentAmount < 0 "
-                Case ReturnLessThanMinimumStockType.LessOrEqualZeroAmount
+                Case StockCardModule.ReturnLessThanMinimumStockType.LessOrEqualZeroAmount
                     strHaving = " AND sv.CurrentAmount <= 0 "
                 Case Else
                     strHaving = " AND m.MinimumStock > sv.CurrentAmount "
@@ -1370,13 +1370,13 @@ Class StockcardSQL
         Else
 
             Select Case lessThanAmountType
-                Case ReturnLessThanMinimumStockType.LessThanMinimumStockAmount
+                Case StockCardModule.ReturnLessThanMinimumStockType.LessThanMinimumStockAmount
                     strHaving = " AND IF (ms.MinimumStock IS NULL, 0, (ms.MinimumStock * ms.UnitSmallRatio)) > sv.CurrentAmount "
-                Case ReturnLessThanMinimumStockType.LessOrEqualMinimumStockAmount
+                Case StockCardModule.ReturnLessThanMinimumStockType.LessOrEqualMinimumStockAmount
                     strHaving = " AND IF (ms.MinimumStock IS NULL, 0, (ms.MinimumStock * ms.UnitSmallRatio)) >= sv.CurrentAmount "
-                Case ReturnLessThanMinimumStockType.LessThanZeroAmount
+                Case StockCardModule.ReturnLessThanMinimumStockType.LessThanZeroAmount
                     strHaving = " AND sv.CurrentAmount < 0 "
-                Case ReturnLessThanMinimumStockType.LessOrEqualZeroAmount
+                Case StockCardModule.ReturnLessThanMinimumStockType.LessOrEqualZeroAmount
                     strHaving = " AND sv.CurrentAmount <= 0 "
                 Case Else
                     strHaving = " AND IF (ms.MinimumStock IS NULL, 0, (ms.MinimumStock * ms.UnitSmallRatio)) > sv.CurrentAmount "

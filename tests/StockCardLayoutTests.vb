@@ -1,0 +1,54 @@
+' Jobs 1 and 2: the stock-card column layout and the summary stock card.
+<Collection("db")>
+Public Class StockCardLayoutTests
+    Private ReadOnly db As DatabaseFixture
+
+    Public Sub New(ByVal fixture As DatabaseFixture)
+        db = fixture
+    End Sub
+
+    Private Function Columns(ByVal table As DataTable, ByVal field As String) As String
+        Dim names As New List(Of String)
+        For Each row As DataRow In table.Rows
+            names.Add(CStr(row(field)))
+        Next
+        Return String.Join("|", names)
+    End Function
+
+    <Fact>
+    Public Sub ColumnLayoutFollowsGroupsAndConfiguredCaptions()
+        Dim layout As DataTable = StockCardModule.StockCardViewColumn(db.DbUtil, db.Conn)
+        Assert.Equal("Begin|StockColumn1|StockColumn2|Ending|StockColumn3|Summary|ActualUse", Columns(layout, "ColumnName"))
+        Assert.Equal("Begin|RCV|WST|Ending|SAL|Summary|Actual Use", Columns(layout, "GroupHeader"))
+        Assert.Equal("3|1|1|4|2|5|6", Columns(layout, "ColumnType"))
+
+        db.Insert("DocumentTypeGroupStockEndingColumn", "Opening", "Left", "All", "Used", 1)
+        Try
+            layout = StockCardModule.StockCardViewColumn(db.DbUtil, db.Conn)
+            Assert.Equal("Opening|RCV|WST|Left|All|SAL|Used", Columns(layout, "GroupHeader"))
+        Finally
+            db.Exec("DELETE FROM DocumentTypeGroupStockEndingColumn")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SummaryCardAddsUpTheDocuments()
+        Dim layout As DataTable = Nothing, data As DataTable = Nothing, resultText As String = ""
+        Assert.True(StockCardModule.CreateStockCardForBackOffice(db.DbUtil, db.Conn, False, "1", 1, 11, 2026, 30, 11, 2026, _
+                    -1, -1, "", 0, 0, 0, 0, "T2", 2, layout, data, resultText), resultText)
+        Dim cup As DataRow = data.Select("MaterialID = '101'")(0)
+        ' In boxes of 12: opening 120, +24 received, -6 wasted, -30 sold.
+        Assert.Equal({"10", "2", "-0.5", "11.5", "-2.5", "9", "-3"}, _
+                     {cup("Begin"), cup("StockColumn1"), cup("StockColumn2"), cup("Ending"), cup("StockColumn3"), cup("Summary"), cup("ActualUse")})
+        Assert.Equal("Box", cup("UnitName"))
+        Assert.Equal("9 Box", cup("AmountInLargeUnit"))
+        Dim flour As DataRow = data.Select("MaterialID = '201'")(0)
+        Assert.Equal({"5,000", "5,500", "5 Kg 500 Gram"}, {flour("Begin"), flour("Summary"), flour("AmountInLargeUnit")})
+        ' Group and dept header rows come before their materials.
+        Assert.Equal("-1|-1|101|102|-1|-1|201", Columns(data, "MaterialID"))
+
+        Assert.False(StockCardModule.CreateStockCardForBackOffice(db.DbUtil, db.Conn, False, "1", 31, 2, 2026, 30, 11, 2026, _
+                     -1, -1, "", 0, 0, 0, 0, "T2", 2, layout, data, resultText))
+        Assert.Contains("ArgumentOutOfRange", resultText)
+    End Sub
+End Class
