@@ -240,11 +240,11 @@ Class StockcardSQL
             strSql = "Create Table If Not Exists StockCardSaleDetailTemp" & reportID & " (TransactionID int NOT NULL, ComputerID int NOT NULL, DocumentTypeID int, DocumentTypeHeader varchar(20),  " & _
                      " DocumentTypeName varchar(50), DocumentYear int NOT NULL, DocumentMonth tinyint NOT NULL, DocumentNumber int NOT NULL,  " & _
                      " SaleDate date NULL, ShopID int NOT NULL, MaterialID int, MovementAmount decimal(18,4) NOT NULL, MovementInStock tinyint,  " & _
-                     " TransactionStatusID tinyint NOT NULL, UpdateDate datetime); "
+                     " TransactionStatusID tinyint NOT NULL, UpdateDate datetime, VoidTime datetime); "
             dbUtil.sqlExecute(strSql, objCnn)
             strSql = "Insert INTO StockCardSaleDetailTemp" & reportID & "(TransactionID, ComputerID, DocumentTypeID, DocumentTypeHeader, DocumentTypeName, DocumentYear, DocumentMonth, DocumentNumber, " & _
-                     "SaleDate, ShopID, MaterialID, MovementAmount, MovementInStock, TransactionStatusID, UpdateDate) Select ot.TransactionID, ot.ComputerID, 20, dt.DocumentTypeHeader, 'Receipt', " & _
-                     "ot.ReceiptYear, ot.ReceiptMonth, ot.ReceiptID,  ot.SaleDate, ot.ShopID, ot.MaterialID, (-1 * ot.UseAmount), -1, ot.TransactionStatusID, ot.UpdateDate From ReceiptFromSaleDocumentTmp" & reportID & " ot, DocumentType dt " & _
+                     "SaleDate, ShopID, MaterialID, MovementAmount, MovementInStock, TransactionStatusID, UpdateDate, VoidTime) Select ot.TransactionID, ot.ComputerID, 20, dt.DocumentTypeHeader, 'Receipt', " & _
+                     "ot.ReceiptYear, ot.ReceiptMonth, ot.ReceiptID,  ot.SaleDate, ot.ShopID, ot.MaterialID, (-1 * ot.UseAmount), -1, ot.TransactionStatusID, ot.UpdateDate, ot.VoidTime From ReceiptFromSaleDocumentTmp" & reportID & " ot, DocumentType dt " & _
                      "Where ot.DocType = dt.DocumentTypeID AND dt.LangID = 1 AND dt.ShopID = 0 "
 
             If fSystemType = 0 Then

@@ -77,6 +77,17 @@ Public Class DatabaseFixture
         Insert("Materials", 101, 11, "M101", "Paper Cup", 1, 120, 0)
         Insert("Materials", 102, 11, "M102", "Cup Lid", 1, 5, 0)
         Insert("Materials", 201, 21, "M201", "Wheat Flour", 2, 0, 0)
+        ' Units that are incomplete: a small unit without ratios, a ratio to a large unit that does
+        ' not exist, and a small unit that does not exist. Their group sorts last: the stock card
+        ' walks its movement rows in material order and skips materials without units.
+        Insert("MaterialGroup", 3, "G3", "Unchecked", 0)
+        Insert("MaterialDept", 31, 3, "D31", "Unchecked", 0)
+        Insert("UnitSmall", 3, "Bag")
+        Insert("UnitSmall", 4, "Spoon")
+        Insert("UnitRatio", 4, 9, 10, 1, 0)
+        Insert("Materials", 103, 31, "M103", "Straw", 3, 0, 0)
+        Insert("Materials", 104, 31, "M104", "Sugar", 4, 0, 0)
+        Insert("Materials", 105, 31, "M105", "Napkin", 99, 0, 0)
         ' The cup is shown and counted in boxes.
         Insert("MaterialDocumentTypeUnitSetting", 1, 7, 101, 1, 1, 1)
         For Each shop In {0, 1, 2}
@@ -103,6 +114,19 @@ Public Class DatabaseFixture
         AddDocument(3, 1, 2, #11/10/2026#, 101, 6)
         AddDocument(4, 1, 20, #11/12/2026#, 101, 30, 102, 10, 201, 1500)
         AddDocumentWithStatus(5, 1, 1, #11/15/2026#, 1, New Decimal() {101, 999})
+        ' A coffee uses one cup and one lid. Receipt 15 sells 3 coffees; receipt 16 sold 2 and was
+        ' voided at noon.
+        Insert("ProductGroup", 1, 1)
+        Insert("ProductDept", 1, 1)
+        Insert("Products", 1001, 1, "P1001", "Coffee", 0)
+        Insert("SaleMode", 1, 0)
+        Insert("PComponentGroup", 1, 1001, 1, #1/1/2026#, DBNull.Value, 0)
+        Insert("ProductComponent", 1, 1001, 1, 101, 1)
+        Insert("ProductComponent", 1, 1001, 1, 102, 1)
+        Insert("OrderTransaction", 1, 1, 2, 8, 2026, 11, 15, #11/12/2026#, 1, 0, 1, #11/12/2026 10:00:00 AM#, DBNull.Value)
+        Insert("OrderDetail", 1, 1, 1001, 3, 1, 0, 1)
+        Insert("OrderTransaction", 2, 1, 8, 8, 2026, 11, 16, #11/12/2026#, 1, 0, 1, #11/12/2026 11:00:00 AM#, #11/12/2026 12:00:00 PM#)
+        Insert("OrderDetail", 2, 1, 1001, 2, 1, 0, 1)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
