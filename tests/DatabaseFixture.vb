@@ -114,6 +114,10 @@ Public Class DatabaseFixture
         AddDocument(3, 1, 2, #11/10/2026#, 101, 6)
         AddDocument(4, 1, 20, #11/12/2026#, 101, 30, 102, 10, 201, 1500)
         AddDocumentWithStatus(5, 1, 1, #11/15/2026#, 1, New Decimal() {101, 999})
+        ' The receipt comes from template HQ; December has a waste of 40 lids and no opening.
+        Insert("DocumentTemplate", 1, 1, "HQ")
+        Exec("UPDATE Document SET FromTemplateID = 1, FromTemplateShopID = 1 WHERE DocumentID = 2")
+        AddDocument(6, 1, 2, #12/3/2026#, 102, 40)
         ' A coffee uses one cup and one lid. Receipt 15 sells 3 coffees; receipt 16 sold 2 and was
         ' voided at noon.
         Insert("ProductGroup", 1, 1)
