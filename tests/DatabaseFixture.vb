@@ -75,7 +75,7 @@ Public Class DatabaseFixture
         Insert("UnitRatio", 2, 4, 1, 1, 0)
         ' Materials: ID, dept, code, name, small unit, minimum stock, deleted.
         Insert("Materials", 101, 11, "M101", "Paper Cup", 1, 120, 0)
-        Insert("Materials", 102, 11, "M102", "Cup Lid", 1, 5, 0)
+        Insert("Materials", 102, 11, "M102", "Cup Lid", 1, 20, 0)
         Insert("Materials", 201, 21, "M201", "Wheat Flour", 2, 0, 0)
         ' Units that are incomplete: a small unit without ratios, a ratio to a large unit that does
         ' not exist, and a small unit that does not exist. Their group sorts last: the stock card
