@@ -3058,8 +3058,8 @@ Public Class StockCardModule
                     ' The value to write is expressed in the first unit row's large unit: 30 × 1 ÷
                     ' 12 = 2.5. With no unit row, the small amount is kept.
                     tmpDocCurrentStockInSmallUnit = (tmpSmallAmount * rowsFound(0).Item("UnitLargeRatio")) / rowsFound(0).Item("UnitSmallRatio")
+                    dtResult.Rows(i).Item("UnitID") = rowsFound(0).Item("UnitLargeID")
                 End If
-                dtResult.Rows(i).Item("UnitID") = rowsFound(0).Item("UnitLargeID")
                 dtResult.Rows(i).Item("CurrentStockInDocument") = tmpDocCurrentStockInSmallUnit
                 If IsDBNull(dtResult.Rows(i).Item("ProductAmount")) Then
                     dtResult.Rows(i).Item("ProductAmount") = -1

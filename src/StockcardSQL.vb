@@ -2280,7 +2280,7 @@ Class StockcardSQL
                  "(MaterialID, CurrentStockSmallAmount, UnitSmallID) " & _
                  "Select m.MaterialID, Sum(dd.UnitSmallAmount * dt.MovementInStock) as CurrentStockSmallAmount, " & _
                  "m.UnitSmallID From Document d, DocDetail dd, " & _
-                 "DocumentType dt, StockCardSelectMaterial" & reportID & " m " & _
+                 "DocumentType dt, StockcardSelectMaterial" & reportID & " m " & _
                  "Where d.DocumentID = dd.DocumentID AND " & _
                  "d.ShopID = dd.ShopID AND dt.DocumentTypeID = d.DocumentTypeID AND " & _
                  "dt.ShopID = d.ShopID AND dt.LangID = 2 AND " & _
@@ -2296,7 +2296,7 @@ Class StockcardSQL
 
         strSql = "Select m.*, c.CurrentStockSmallAmount, dd.ProductDiscount as CurrentStockInDocument, " & _
                     "dd.UnitID as UnitLargeIDInDocument, " & _
-                     " dd.DocumentID, dd.ShopID, dd.ProductAmount, dd.UnitID, 0 as UpdateInDB From StockCardSelectMaterial" & reportID & " m LEFT OUTER JOIN " & _
+                     " dd.DocumentID, dd.ShopID, dd.ProductAmount, dd.UnitID, 0 as UpdateInDB From StockcardSelectMaterial" & reportID & " m LEFT OUTER JOIN " & _
                      "CurrentStockMaterial" & reportID & " c ON " & _
                      " m.MaterialID = c.MaterialID " & _
                      " LEFT OUTER JOIN DocDetailTemp dd  ON dd.DocumentID = " & stockCountDocID & _

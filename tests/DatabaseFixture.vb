@@ -110,10 +110,22 @@ Public Class DatabaseFixture
         ' November 2026 in the main shop: opening on the 1st, a receipt, waste, a sale, and a draft
         ' receipt that no report counts.
         AddDocument(1, 1, 10, #11/1/2026#, 101, 120, 102, 30, 201, 5000)
-        AddDocument(2, 1, 1, #11/5/2026#, 101, 24, 201, 2000)
+        AddDocument(2, 1, 1, #11/5/2026#, 101, 24, 201, 2000, 103, 7)
         AddDocument(3, 1, 2, #11/10/2026#, 101, 6)
         AddDocument(4, 1, 20, #11/12/2026#, 101, 30, 102, 10, 201, 1500)
         AddDocumentWithStatus(5, 1, 1, #11/15/2026#, 1, New Decimal() {101, 999})
+        ' Count lists of the main shop, and a monthly count document (50) in its document units:
+        ' 9 boxes of cups (as in stock), 2 boxes of lids (20 pieces in stock), 5 kg of flour and
+        ' 7 straws. Materials without units stay off the lists: the sheets walk their rows in order.
+        Insert("MonthlyStockMaterial", 1, 101)
+        Insert("MonthlyStockMaterial", 1, 102)
+        Insert("DailyStockMaterial", 1, 101)
+        Insert("WeeklyStockMaterial", 1, 102)
+        Insert("StockCountMaterial", 5, 1, 201)
+        Insert("DocDetailTemp", 50, 1, 101, 0, 9, 1)
+        Insert("DocDetailTemp", 50, 1, 102, 0, 2, 1)
+        Insert("DocDetailTemp", 50, 1, 201, 0, 5, 3)
+        Insert("DocDetailTemp", 50, 1, 103, 0, 7, 0)
         ' The receipt comes from template HQ; December has a waste of 40 lids and no opening.
         Insert("DocumentTemplate", 1, 1, "HQ")
         Exec("UPDATE Document SET FromTemplateID = 1, FromTemplateShopID = 1 WHERE DocumentID = 2")
