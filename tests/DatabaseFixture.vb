@@ -126,6 +126,12 @@ Public Class DatabaseFixture
         Insert("DocDetailTemp", 50, 1, 102, 0, 2, 1)
         Insert("DocDetailTemp", 50, 1, 201, 0, 5, 3)
         Insert("DocDetailTemp", 50, 1, 103, 0, 7, 0)
+        ' Weekly count (type 30) of 15 November: 8 boxes of cups counted against 9 in stock, 18 lids
+        ' as in stock. The comparison takes the waste group as both sale and waste figure.
+        Insert("Document", 30, 1, 30, 2, #11/15/2026#, 2026, 11, 30, 1, 0, 0, 0, 0, 0, #11/15/2026#, #11/15/2026#, "counted late")
+        Insert("DocDetail", 30, 1, 101, 96, 8, 9, 1)
+        Insert("DocDetail", 30, 1, 102, 18, 18, 18, 2)
+        Insert("GH_CompareWeeklyCount_ConfigSetting", 7, DBNull.Value, 2, "2")
         ' The receipt comes from template HQ; December has a waste of 40 lids and no opening.
         Insert("DocumentTemplate", 1, 1, "HQ")
         Exec("UPDATE Document SET FromTemplateID = 1, FromTemplateShopID = 1 WHERE DocumentID = 2")
