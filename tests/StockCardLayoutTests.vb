@@ -29,6 +29,20 @@ Public Class StockCardLayoutTests
         Finally
             db.Exec("DELETE FROM DocumentTypeGroupStockEndingColumn")
         End Try
+
+        ' Display form 1: the shop-transfer group gets a receive-from-shop column, and there is no
+        ' actual-use column. An approved document of an unmapped type adds Not In Mapping.
+        db.Insert("ProgramPropertyValue", 13, 0, 1)
+        db.Insert("DocumentTypeGroupValue", 25, 1)
+        db.Insert("DocumentType", 40, 1, 1, 0, "RT", "Return", -1, 0)
+        db.Insert("Document", 40, 1, 40, 2, #11/20/2026#, 2026, 11, 40, 1, 0, 0, 0, 0, 0, DBNull.Value, DBNull.Value, DBNull.Value)
+        Try
+            layout = StockCardModule.StockCardViewColumn(db.DbUtil, db.Conn)
+            Assert.Equal("Begin|StockColumn1|StockColumn-1|StockColumn2|Ending|StockColumn3|Summary|Not In Mapping", Columns(layout, "ColumnName"))
+        Finally
+            db.Exec("DELETE FROM ProgramPropertyValue; DELETE FROM DocumentTypeGroupValue WHERE DocumentTypeID = 25; " & _
+                    "DELETE FROM DocumentType WHERE DocumentTypeID = 40; DELETE FROM Document WHERE DocumentID = 40")
+        End Try
     End Sub
 
     <Fact>
