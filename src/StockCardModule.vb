@@ -667,6 +667,8 @@ Public Class StockCardModule
                 ' material in the same order. The first row that belongs to another material ends
                 ' this material's run and becomes the starting row for the next one.
                 For j = movementRow To dtMovement.Rows.Count - 1
+                    ' Rows of a material that the opening rows leave out (it has no unit ratio) are passed over.
+                    If dtMovement.Rows(j).Item("MaterialOrdering") < dtInitData.Rows(i).Item("MaterialOrdering") Then Continue For
                     If dtMovement.Rows(j).Item("MaterialID") <> dtInitData.Rows(i).Item("MaterialID") Then
                         ' Keeping j lets the next material resume here instead of scanning from
                         ' the top again. When the loop runs off the end of the table, movementRow
@@ -714,6 +716,7 @@ Public Class StockCardModule
                 ' Sales are walked the same way as movements, from saleRow. Sale rows must be in
                 ' the same material order and in sale-column order.
                 For j = saleRow To dtSale.Rows.Count - 1
+                    If dtSale.Rows(j).Item("MaterialOrdering") < dtInitData.Rows(i).Item("MaterialOrdering") Then Continue For
                     If dtSale.Rows(j).Item("MaterialID") <> dtInitData.Rows(i).Item("MaterialID") Then
                         saleRow = j
                         Exit For
@@ -1692,6 +1695,7 @@ Public Class StockCardModule
                 ' Same single walk as the summary view: dtMovement must be sorted by material in
                 ' the same order as dtInitData.
                 For j = movementRow To dtMovement.Rows.Count - 1
+                    If dtMovement.Rows(j).Item("MaterialOrdering") < dtInitData.Rows(i).Item("MaterialOrdering") Then Continue For
                     If dtMovement.Rows(j).Item("MaterialID") <> dtInitData.Rows(i).Item("MaterialID") Then
                         movementRow = j
                         Exit For
@@ -2811,6 +2815,7 @@ Public Class StockCardModule
             ' Example: 100 + 20 - 5 - 30 = 85.
             amountLeft = initAmount
             For j = movementRow To dtMovement.Rows.Count - 1
+                If dtMovement.Rows(j).Item("MaterialOrdering") < dtInitData.Rows(i).Item("MaterialOrdering") Then Continue For
                 If dtMovement.Rows(j).Item("MaterialID") <> dtInitData.Rows(i).Item("MaterialID") Then
                     movementRow = j
                     Exit For
@@ -2835,6 +2840,7 @@ Public Class StockCardModule
 
             groupID = 0
             For j = saleRow To dtSale.Rows.Count - 1
+                If dtSale.Rows(j).Item("MaterialOrdering") < dtInitData.Rows(i).Item("MaterialOrdering") Then Continue For
                 If dtSale.Rows(j).Item("MaterialID") <> dtInitData.Rows(i).Item("MaterialID") Then
                     saleRow = j
                     Exit For

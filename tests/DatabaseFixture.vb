@@ -77,15 +77,15 @@ Public Class DatabaseFixture
         Insert("Materials", 101, 11, "M101", "Paper Cup", 1, 120, 0)
         Insert("Materials", 102, 11, "M102", "Cup Lid", 1, 20, 0)
         Insert("Materials", 201, 21, "M201", "Wheat Flour", 2, 0, 0)
-        ' Units that are incomplete: a small unit without ratios, a ratio to a large unit that does
-        ' not exist, and a small unit that does not exist. Their group sorts last: the stock card
-        ' walks its movement rows in material order and skips materials without units.
+        ' Units that are incomplete: a small unit without ratios (the straw, which sorts between the
+        ' lid and the flour), a ratio to a large unit that does not exist, and a small unit that
+        ' does not exist. The cards leave these materials out.
         Insert("MaterialGroup", 3, "G3", "Unchecked", 0)
         Insert("MaterialDept", 31, 3, "D31", "Unchecked", 0)
         Insert("UnitSmall", 3, "Bag")
         Insert("UnitSmall", 4, "Spoon")
         Insert("UnitRatio", 4, 9, 10, 1, 0)
-        Insert("Materials", 103, 31, "M103", "Straw", 3, 0, 0)
+        Insert("Materials", 103, 11, "M103", "Straw", 3, 0, 0)
         Insert("Materials", 104, 31, "M104", "Sugar", 4, 0, 0)
         Insert("Materials", 105, 31, "M105", "Napkin", 99, 0, 0)
         ' The cup is shown and counted in boxes.
@@ -116,7 +116,7 @@ Public Class DatabaseFixture
         AddDocumentWithStatus(5, 1, 1, #11/15/2026#, 1, New Decimal() {101, 999})
         ' Count lists of the main shop, and a monthly count document (50) in its document units:
         ' 9 boxes of cups (as in stock), 2 boxes of lids (20 pieces in stock), 5 kg of flour and
-        ' 7 straws. Materials without units stay off the lists: the sheets walk their rows in order.
+        ' 7 straws.
         Insert("MonthlyStockMaterial", 1, 101)
         Insert("MonthlyStockMaterial", 1, 102)
         Insert("DailyStockMaterial", 1, 101)

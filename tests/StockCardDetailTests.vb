@@ -62,6 +62,9 @@ Public Class StockCardDetailTests
                       "SL2026-11-00004||2.5|9|Box|2", "|2|3|||3"}, _
                      Lines(cup.Take(6), "DocumentNumber", "InAmount", "OutAmount", "BalanceAmount", "UnitName", "LineType"))
         Assert.Equal("ยอดยกมา", cup(1)("InAmount"))
+        ' The flour sorts after the straw, which has no unit ratio and is left out.
+        Assert.Equal({"RV2026-11-00002|2,000||7,000", "SL2026-11-00004||1,500|5,500"}, _
+                     Lines(Ledger(ViewStockCardType.DetailEachMaterial, "201").Skip(2).Take(2), "DocumentNumber", "InAmount", "OutAmount", "BalanceAmount"))
 
         db.Insert("InventoryLanguageText", 2, 1, 2, 1, "Brought forward")
         db.Insert("ProgramPropertyValue", 25, 0, 1)
