@@ -773,11 +773,9 @@ Public Class StockCardModule
                             actualCost = 0
                         End If
                         tmpNumberText = Format(actualCost / unitRatio, displayFormat)
+                        ' The unknown-mapping amount is shown here only: its movement row was
+                        ' already walked above, so ending, summary and actual use hold it.
                         rowInsert.Item(dtStockcardColumn.Rows(colUnknownMapping).Item("ColumnName")) = tmpNumberText
-                        ' The unknown-mapping amount joins amountLeft only after the ending and
-                        ' summary columns have been written. It therefore changes
-                        ' AmountInLargeUnit below but neither of those columns.
-                        amountLeft = amountLeft + actualCost
                     End If
                 End If
 
@@ -786,8 +784,7 @@ Public Class StockCardModule
                 Else
                     rowInsert.Item("UnitName") = dtMaterialUnit.Rows(unitPosition).Item("UnitLargeName")
                 End If
-                ' AmountInLargeUnit is built from amountLeft, which at this point includes the
-                ' unknown-mapping amount.
+                ' AmountInLargeUnit is built from amountLeft, the summary amount.
                 rowInsert.Item("AmountInLargeUnit") = UtilModule.MaterialAmountInLargeUnit(dtInitData, i, dtInitData.Rows(i).Item("MaterialID"), amountLeft, dtInitData.Rows(i).Item("UnitSmallName"), displayFormat)
 
                 dtResult.Rows.Add(rowInsert)
@@ -1064,6 +1061,33 @@ Public Class StockCardModule
                         End If
                     Next
 
+                    '======================================================================================
+                    'Amount of document types that are not in any document type group.
+                    '======================================================================================
+                    If colUnknownMapping <> -1 Then
+                        ' As in the summary view, the day's unknown-mapping amount enters the
+                        ' ending, summary, actual use and the next day's opening.
+                        tmpNumberText = "MaterialID = " & materialID & " AND DocumentTypeGroupID = " & COLUMNTYPE_UNKNOWNMAPPING & " AND  DocumentYear = " & Year(viewDate) & " AND DocumentMonth = " & Month(viewDate) & " AND DocumentDay = " & Day(viewDate)
+                        rowsFoundForUnknownMapping = dtMovement.Select(tmpNumberText)
+                        If rowsFoundForUnknownMapping.Length > 0 Then
+                            If Not IsDBNull(rowsFoundForUnknownMapping(0).Item("MovementAmount")) Then
+                                actualCost = rowsFoundForUnknownMapping(0).Item("MovementAmount")
+                            Else
+                                actualCost = 0
+                            End If
+                            tmpNumberText = Format(actualCost / unitRatio, displayFormat)
+                            If colStartMovementAmount <> -1 Then
+                                rowInsert.Item(dtStockcardColumn.Rows(colUnknownMapping).Item("ColumnName")) = tmpNumberText
+                                If actualCost <> 0 Then
+                                    dateMaterialTemp = rMaterialForEachDate.Item(dtStockcardColumn.Rows(colUnknownMapping).Item("ColumnName"))
+                                    rMaterialForEachDate.Item(dtStockcardColumn.Rows(colUnknownMapping).Item("ColumnName")) = dateMaterialTemp + actualCost
+                                End If
+                            End If
+                            amountLeft = amountLeft + actualCost
+                            movementAmount = movementAmount + actualCost
+                        End If
+                    End If
+
                     amountLeft = amountLeft + initAmount
                     rowInsert.Item(dtStockcardColumn.Rows(colEndingAmount).Item("ColumnName")) = Format(amountLeft / unitRatio, displayFormat)
                     ' The totals row's ending column is overwritten every day, so after the loop
@@ -1119,32 +1143,6 @@ Public Class StockCardModule
                         ' Unlike ending and summary, actual use is summed across all days in the
                         ' totals row.
                         rMaterialForEachDate.Item(dtStockcardColumn.Rows(colActualUse).Item("ColumnName")) = dateMaterialTemp + movementAmount
-                    End If
-
-                    '======================================================================================
-                    'Amount of document types that are not in any document type group.
-                    '======================================================================================
-                    If colUnknownMapping <> -1 Then
-                        ' Here the unknown-mapping amount is shown and summed into the totals row,
-                        ' but it never enters amountLeft. It therefore does not carry into the
-                        ' next day's opening.
-                        tmpNumberText = "MaterialID = " & materialID & " AND DocumentTypeGroupID = " & COLUMNTYPE_UNKNOWNMAPPING & " AND  DocumentYear = " & Year(viewDate) & " AND DocumentMonth = " & Month(viewDate) & " AND DocumentDay = " & Day(viewDate)
-                        rowsFoundForUnknownMapping = dtMovement.Select(tmpNumberText)
-                        If rowsFoundForUnknownMapping.Length > 0 Then
-                            If Not IsDBNull(rowsFoundForUnknownMapping(0).Item("MovementAmount")) Then
-                                actualCost = rowsFoundForUnknownMapping(0).Item("MovementAmount")
-                            Else
-                                actualCost = 0
-                            End If
-                            tmpNumberText = Format(actualCost / unitRatio, displayFormat)
-                            If colStartMovementAmount <> -1 Then
-                                rowInsert.Item(dtStockcardColumn.Rows(colUnknownMapping).Item("ColumnName")) = tmpNumberText
-                                If actualCost <> 0 Then
-                                    dateMaterialTemp = rMaterialForEachDate.Item(dtStockcardColumn.Rows(colUnknownMapping).Item("ColumnName"))
-                                    rMaterialForEachDate.Item(dtStockcardColumn.Rows(colUnknownMapping).Item("ColumnName")) = dateMaterialTemp + actualCost
-                                End If
-                            End If
-                        End If
                     End If
 
                     If unitPosition = -1 Then

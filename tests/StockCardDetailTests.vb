@@ -46,6 +46,25 @@ Public Class StockCardDetailTests
         Assert.Equal("11.5|0|0|11.5|-2.5|9", Cells(cups(11), "Begin", "StockColumn1", "StockColumn2", "Ending", "StockColumn3", "Summary"))
         ' The total line: the sums of the month, with the ending and summary of its last day.
         Assert.Equal("99|10|2|-0.5|9|-2.5|9|-3", Cells(cups(30), "DocumentYear", "Begin", "StockColumn1", "StockColumn2", "Ending", "StockColumn3", "Summary", "ActualUse"))
+
+        ' An adjustment of a type in no group adds 500 g of flour on the 13th: it enters that day's
+        ' balance, so a view from the 14th opens as the 14th of the whole month does.
+        db.Insert("DocumentType", 41, 1, 1, 0, "AJ", "Adjust", 1, 0)
+        db.Insert("DocumentType", 41, 1, 2, 0, "AJ", "Adjust", 1, 0)
+        db.AddDocument(41, 1, 41, #11/13/2026#, 201, 500)
+        Try
+            layout = StockCardModule.StockCardViewColumn(db.DbUtil, db.Conn)
+            Dim flour() As DataRow = StockCardModule.StockcardViewDetailDisplayEachDayPerMaterial(db.DbUtil, db.Conn, layout, "1,2", _
+                                     #11/1/2026#, #11/30/2026#, -1, -1, "", 0, 0, 0, 0, "T3", 2, shops, resultText).Select("MaterialID = '201'")
+            Assert.Equal("5,500|500|6,000|6,000|500|6 Kg", Cells(flour(12), "Begin", "Not In Mapping", "Ending", "Summary", "ActualUse", "AmountInLargeUnit"))
+            Assert.Equal("6,000", flour(13)("Begin"))
+            Assert.Equal("500|6,000|6,000", Cells(flour(30), "Not In Mapping", "Ending", "Summary"))
+            flour = StockCardModule.StockcardViewDetailDisplayEachDayPerMaterial(db.DbUtil, db.Conn, layout, "1,2", _
+                    #11/14/2026#, #11/30/2026#, -1, -1, "", 0, 0, 0, 0, "T3", 2, shops, resultText).Select("MaterialID = '201'")
+            Assert.Equal("6,000", flour(0)("Begin"))
+        Finally
+            db.Exec("DELETE FROM DocumentType WHERE DocumentTypeID = 41; DELETE FROM Document WHERE DocumentID = 41; DELETE FROM DocDetail WHERE DocumentID = 41")
+        End Try
     End Sub
 
     <Fact>

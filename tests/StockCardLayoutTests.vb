@@ -61,6 +61,19 @@ Public Class StockCardLayoutTests
         ' Group and dept header rows come before their materials.
         Assert.Equal("-1|-1|101|102|-1|-1|201", Columns(data, "MaterialID"))
 
+        ' An adjustment of a type in no group adds 500 g of flour on the 13th. It is counted once.
+        db.Insert("DocumentType", 41, 1, 1, 0, "AJ", "Adjust", 1, 0)
+        db.Insert("DocumentType", 41, 1, 2, 0, "AJ", "Adjust", 1, 0)
+        db.AddDocument(41, 1, 41, #11/13/2026#, 201, 500)
+        Try
+            Assert.True(StockCardModule.CreateStockCardForBackOffice(db.DbUtil, db.Conn, False, "1", 1, 11, 2026, 30, 11, 2026, _
+                        -1, -1, "", 0, 0, 0, 0, "T2", 2, layout, data, resultText), resultText)
+            flour = data.Select("MaterialID = '201'")(0)
+            Assert.Equal({"7,500", "6,000", "500", "6 Kg"}, {flour("Ending"), flour("Summary"), flour("Not In Mapping"), flour("AmountInLargeUnit")})
+        Finally
+            db.Exec("DELETE FROM DocumentType WHERE DocumentTypeID = 41; DELETE FROM Document WHERE DocumentID = 41; DELETE FROM DocDetail WHERE DocumentID = 41")
+        End Try
+
         Assert.False(StockCardModule.CreateStockCardForBackOffice(db.DbUtil, db.Conn, False, "1", 31, 2, 2026, 30, 11, 2026, _
                      -1, -1, "", 0, 0, 0, 0, "T2", 2, layout, data, resultText))
         Assert.Contains("ArgumentOutOfRange", resultText)
