@@ -2262,14 +2262,14 @@ Public Class StockCardModule
                         ' day's sale or void total, and they move amountLeft through the ByRef
                         ' argument. includeInOnHand is then False so the total row is not added a
                         ' second time.
-                        Call InsertSaleRecieptNoInStockcardViewEachMaterial(dtMovement.Rows(i).Item("DocumentTypeID"), dtMovement.Rows(i).Item("DocumentTypeGroupID"), dtSaleReceipt, movementDate, displayFormat, unitLargeName, largeUnitName, unitRatio, amountLeft, dtStockCard)
+                        Call InsertSaleRecieptNoInStockcardViewEachMaterial(dtMovement.Rows(i).Item("DocumentTypeID"), dtMovement.Rows(i).Item("DocumentTypeGroupID"), dtSaleReceipt, movementDate, displayFormat, unitLargeName, largeUnitName, unitRatio, amountLeft, dtStockCard, dtMovement.Rows(i).Item("ShopID"))
                         includeInOnHand = False
                     End If
                 Case 21 'VoidGroupID Void จาก dgStockMovementType
                     displayDocHeader = GlobalVariable.strText_EachMaterial_MovementFromVoid
                     displayMovementType = ""
                     If displayReceiptNoForSaleDocument = True Then
-                        Call InsertSaleRecieptNoInStockcardViewEachMaterial(dtMovement.Rows(i).Item("DocumentTypeID"), dtMovement.Rows(i).Item("DocumentTypeGroupID"), dtSaleReceipt, movementDate, displayFormat, unitLargeName, largeUnitName, unitRatio, amountLeft, dtStockCard)
+                        Call InsertSaleRecieptNoInStockcardViewEachMaterial(dtMovement.Rows(i).Item("DocumentTypeID"), dtMovement.Rows(i).Item("DocumentTypeGroupID"), dtSaleReceipt, movementDate, displayFormat, unitLargeName, largeUnitName, unitRatio, amountLeft, dtStockCard, dtMovement.Rows(i).Item("ShopID"))
                         includeInOnHand = False
                     End If
                 Case Else
@@ -2315,7 +2315,7 @@ Public Class StockCardModule
     ''' <summary>
     ''' Adds one line for each receipt of docDate found in dtSaleReceipt, for a sale (20) or void
     ''' (21) document. Any other type adds nothing. currentAmount is the caller's running balance in
-    ''' small units and is updated line by line.
+    ''' small units and is updated line by line. Given a shopID, only that shop's receipts are taken.
     ''' </summary>
     Public Shared Sub InsertSaleRecieptNoInStockcardViewEachMaterial(ByVal documentTypeID As Integer, ByVal documentTypeGroupID As Integer, _
                                                                              ByVal dtSaleReceipt As DataTable, _
@@ -2325,7 +2325,8 @@ Public Class StockCardModule
                                                                              ByVal materialDisplayUnitName As String, _
                                                                              ByVal materialUnitSmallRatio As Decimal, _
                                                                              ByRef currentAmount As Decimal, _
-                                                                             ByRef dtStockData As DataTable)
+                                                                             ByRef dtStockData As DataTable, _
+                                                                             Optional ByVal shopID As Integer = -1)
         Dim quantity As Decimal
         Dim changeSignOfAmount As Decimal
         Dim i As Integer
@@ -2363,6 +2364,8 @@ Public Class StockCardModule
         ' such as the Thai Buddhist one.
         viewYear = docDate.ToString("yyyy", cultureInfo)
         selectCriteria = "YearSaleDate = " & viewYear & " AND MonthSaleDate = " & Month(docDate) & " AND DaySaleDate = " & Day(docDate) & selectCriteria
+        ' A shop's sale or void document takes that shop's receipts only.
+        If shopID <> -1 Then selectCriteria = selectCriteria & " AND ShopID = " & shopID
         rowsFound = dtSaleReceipt.Select(selectCriteria)
 
         For i = 0 To rowsFound.Length - 1

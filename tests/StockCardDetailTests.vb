@@ -119,6 +119,20 @@ Public Class StockCardDetailTests
         data = StockCardModule.StockcardViewDetailEachMaterial(db.DbUtil, db.Conn, "1", #11/1/2026#, #11/30/2026#, 101, True, 2, 1, 2, "T8")
         Assert.Equal({"RC2611/000015|-3|135|1", "RC2611/000016|-2|133|1"}, _
                      Lines(data.Select("DocumentTypeID = 20"), "DocumentNumber", "MovementAmount", "CurrentAmount", "IsReceipt"))
+
+        ' The branch shop sells 4 coffees on the same day, on receipt 17: each sale document lists
+        ' its own shop's receipts.
+        db.AddDocument(42, 2, 20, #11/12/2026#, 101, 4, 102, 4)
+        db.Insert("OrderTransaction", 3, 1, 2, 8, 2026, 11, 17, #11/12/2026#, 2, 0, 2, #11/12/2026 1:00:00 PM#, DBNull.Value)
+        db.Insert("OrderDetail", 3, 1, 1001, 4, 1, 0, 1)
+        Try
+            data = StockCardModule.StockcardViewDetailEachMaterial(db.DbUtil, db.Conn, "1,2", #11/1/2026#, #11/30/2026#, 101, True, 2, 1, 2, "T8")
+            Assert.Equal({"RC2611/000015|-3|135", "RC2611/000016|-2|133", "RC2611/000017|-4|129"}, _
+                         Lines(data.Select("DocumentTypeID = 20"), "DocumentNumber", "MovementAmount", "CurrentAmount"))
+        Finally
+            db.Exec("DELETE FROM Document WHERE DocumentID = 42; DELETE FROM DocDetail WHERE DocumentID = 42; " & _
+                    "DELETE FROM OrderTransaction WHERE TransactionID = 3; DELETE FROM OrderDetail WHERE TransactionID = 3")
+        End Try
     End Sub
 
     <Fact>
