@@ -10,14 +10,15 @@ Module Program
             Console.WriteLine("usage: StockCardExample <connection string> <shop IDs> <from yyyy-MM-dd> <to yyyy-MM-dd>")
             Return 2
         End If
-        Dim dateFrom As Date = Date.ParseExact(args(2), "yyyy-MM-dd", Nothing)
-        Dim dateTo As Date = Date.ParseExact(args(3), "yyyy-MM-dd", Nothing)
+        ' Year, month and day go to the library as numbers, and the library checks the date.
+        Dim dateFrom() As Integer = Array.ConvertAll(args(2).Split("-"c), AddressOf Integer.Parse)
+        Dim dateTo() As Integer = Array.ConvertAll(args(3).Split("-"c), AddressOf Integer.Parse)
         Dim dbUtil As New CDBUtil
         Dim columns As DataTable = Nothing, data As DataTable = Nothing, resultText As String = ""
         Using conn As New MySqlConnection(args(0))
             conn.Open()
-            If Not StockCardModule.CreateStockCardForBackOffice(dbUtil, conn, False, args(1), dateFrom.Day, dateFrom.Month, dateFrom.Year, _
-                    dateTo.Day, dateTo.Month, dateTo.Year, -1, -1, "", 0, 0, 0, 0, "Example", 2, columns, data, resultText) Then
+            If Not StockCardModule.CreateStockCardForBackOffice(dbUtil, conn, False, args(1), dateFrom(2), dateFrom(1), dateFrom(0), _
+                    dateTo(2), dateTo(1), dateTo(0), -1, -1, "", 0, 0, 0, 0, "Example", 2, columns, data, resultText) Then
                 Console.WriteLine(resultText)
                 Return 1
             End If
