@@ -921,24 +921,24 @@ Module CompareStockReportModule
 
                                 ' The three percentages are computed again from large-unit figures
                                 ' rounded through strMaterialQtyFormat, so they agree with the
-                                ' numbers shown. These values replace the ones set just above.
-                                ' Example with ratio 1000 and format "#,##0.##": diff 1234 becomes
-                                ' 1.23, sale -4567 becomes -4.57, and the percent is 123 / 4.57,
-                                ' about 26.91.
-                                variantSmallAmount = CDec(Format(compareStockShop.StockCountData.DiffSmallAmount / unitSmallRatio, strMaterialQtyFormat))
-                                ' A sale total that is non-zero in small units but rounds to 0
-                                ' here makes the Decimal division throw. The Catch then returns an
-                                ' empty report.
-                                compareSaleSmallAmount = CDec(Format(compareStockShop.StockCountData.CompareWithSaleSmallAmount / unitSmallRatio, strMaterialQtyFormat))
-                                compareStockShop.StockCountData.CompareWithSaleSmallAmountPercent = (variantSmallAmount * 100) / Math.Abs(compareSaleSmallAmount)
+                                ' numbers shown. These values replace the ones set just above,
+                                ' unless the sale total rounds to 0 there: then the small-unit ones
+                                ' stay. Example with ratio 1000 and format "#,##0.##": diff 1234
+                                ' becomes 1.23, sale -4567 becomes -4.57, and the percent is 123 /
+                                ' 4.57, about 26.91.
+                                If CDec(Format(compareStockShop.StockCountData.CompareWithSaleSmallAmount / unitSmallRatio, strMaterialQtyFormat)) <> 0 Then
+                                    variantSmallAmount = CDec(Format(compareStockShop.StockCountData.DiffSmallAmount / unitSmallRatio, strMaterialQtyFormat))
+                                    compareSaleSmallAmount = CDec(Format(compareStockShop.StockCountData.CompareWithSaleSmallAmount / unitSmallRatio, strMaterialQtyFormat))
+                                    compareStockShop.StockCountData.CompareWithSaleSmallAmountPercent = (variantSmallAmount * 100) / Math.Abs(compareSaleSmallAmount)
 
-                                variantSmallAmount = CDec(Format(compareStockShop.StockCountData.CountSmallAmount / unitSmallRatio, strMaterialQtyFormat))
-                                compareSaleSmallAmount = CDec(Format(compareStockShop.StockCountData.CompareWithSaleSmallAmount / unitSmallRatio, strMaterialQtyFormat))
-                                compareStockShop.StockCountData.CompareWithStockAndSaleSmallAmountPercent = (variantSmallAmount * 100) / Math.Abs(compareSaleSmallAmount)
+                                    variantSmallAmount = CDec(Format(compareStockShop.StockCountData.CountSmallAmount / unitSmallRatio, strMaterialQtyFormat))
+                                    compareSaleSmallAmount = CDec(Format(compareStockShop.StockCountData.CompareWithSaleSmallAmount / unitSmallRatio, strMaterialQtyFormat))
+                                    compareStockShop.StockCountData.CompareWithStockAndSaleSmallAmountPercent = (variantSmallAmount * 100) / Math.Abs(compareSaleSmallAmount)
 
-                                variantSmallAmount = CDec(Format(compareStockShop.StockCountData.CompareWithWasteSmallAmount / unitSmallRatio, strMaterialQtyFormat))
-                                compareSaleSmallAmount = CDec(Format(compareStockShop.StockCountData.CompareWithSaleSmallAmount / unitSmallRatio, strMaterialQtyFormat))
-                                compareStockShop.StockCountData.CompareWithWasteAndSaleSmallAmountPercent = (variantSmallAmount * 100) / Math.Abs(compareSaleSmallAmount)
+                                    variantSmallAmount = CDec(Format(compareStockShop.StockCountData.CompareWithWasteSmallAmount / unitSmallRatio, strMaterialQtyFormat))
+                                    compareSaleSmallAmount = CDec(Format(compareStockShop.StockCountData.CompareWithSaleSmallAmount / unitSmallRatio, strMaterialQtyFormat))
+                                    compareStockShop.StockCountData.CompareWithWasteAndSaleSmallAmountPercent = (variantSmallAmount * 100) / Math.Abs(compareSaleSmallAmount)
+                                End If
                             Else
                                 compareStockShop.StockCountData.CompareWithSaleSmallAmountPercent = 0
                                 compareStockShop.StockCountData.CompareWithStockAndSaleSmallAmountPercent = 0

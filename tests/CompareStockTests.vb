@@ -74,6 +74,20 @@ Public Class CompareStockTests
         report = CompareReport(False, #11/1/2026#, #11/30/2026#, False, stockStart, stockEnd, columns)
         Assert.Equal({"101@2026-11-15", "102@2026-11-15"}, report.Select(Function(r) r.MaterialData.MaterialID & "@" & r.MaterialData.DocumentDate.ToString("yyyy-MM-dd")).ToArray())
 
+        ' Flour shown in kg and counted too, after a waste of 1 g: in kg the waste rounds to 0, so
+        ' the percent stays the one of the small amounts.
+        db.Insert("MaterialDocumentTypeUnitSetting", 1, 7, 201, 2, 3, 1)
+        db.Insert("DocDetail", 30, 1, 201, 5000, 5, 5.499, 3)
+        db.AddDocument(43, 1, 2, #11/10/2026#, 201, 1)
+        Try
+            report = CompareReport(False, #11/1/2026#, #11/30/2026#, False, stockStart, stockEnd, columns)
+            Dim flour = report.Single(Function(r) r.MaterialData.MaterialID = 201).CompareStockPerShopList.Single().StockCountData
+            Assert.Equal({"5.5", "-0.5", "-49,900 %"}, {flour.Display_StockAmount, flour.Display_DiffAmount, flour.Display_CompareWithSaleAmountPercent})
+        Finally
+            db.Exec("DELETE FROM DocDetail WHERE DocumentID IN (30, 43) AND ProductID = 201; DELETE FROM Document WHERE DocumentID = 43; " & _
+                    "DELETE FROM MaterialDocumentTypeUnitSetting WHERE MaterialID = 201")
+        End Try
+
         Assert.Empty(CompareReport(True, #11/2/2026#, #11/14/2026#, False, stockStart, stockEnd, columns))
         Assert.Equal({#11/2/2026#, #11/14/2026#}, {stockStart, stockEnd})
     End Sub
