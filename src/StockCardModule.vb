@@ -396,7 +396,8 @@ Public Class StockCardModule
 
     ''' <summary>
     ''' Finds the index of each fixed column type in the column table. -1 means the type is absent,
-    ''' and callers skip writing it. For a type that appears more than once, the last index wins.
+    ''' and callers skip writing it. For a type that appears more than once, the last index wins,
+    ''' except for the sale columns, where the first is kept and the others follow it.
     ''' Movement columns are not recorded at all; they are found as the columns that follow the
     ''' opening column.
     ''' </summary>
@@ -431,7 +432,7 @@ Public Class StockCardModule
                 Case COLUMNTYPE_ENDINGAMOUNT
                     colEndingAmount = i
                 Case COLUMNTYPE_SALEMOVEMENT
-                    colSaleAmount = i
+                    If colSaleAmount = -1 Then colSaleAmount = i
                 Case COLUMNTYPE_SUMMARYAMOUNT
                     colSummaryAmount = i
                 Case COLUMNTYPE_ACTUALUSE
@@ -732,9 +733,7 @@ Public Class StockCardModule
                     tmpNumberText = Format(actualCost / unitRatio, displayFormat)
                     If colSaleAmount <> -1 Then
                         ' Sale amounts go to colSaleAmount + groupID. colSaleAmount holds the
-                        ' index of the last sale column seen by
-                        ' SetColumnPositionInStockCardColumnDataTable, so with a single sale group
-                        ' this is that column.
+                        ' index of the first sale column, and the sale groups follow it.
                         rowInsert.Item(dtStockcardColumn.Rows(colSaleAmount + groupID).Item("ColumnName")) = tmpNumberText
                     End If
                     '======================================================================================

@@ -74,6 +74,17 @@ Public Class StockCardLayoutTests
             db.Exec("DELETE FROM DocumentType WHERE DocumentTypeID = 41; DELETE FROM Document WHERE DocumentID = 41; DELETE FROM DocDetail WHERE DocumentID = 41")
         End Try
 
+        ' A second sale group, with no documents: each sale group keeps its own column.
+        db.Insert("DocumentTypeGroup", 4, "RTN", "Return", -1, 1)
+        Try
+            Assert.True(StockCardModule.CreateStockCardForBackOffice(db.DbUtil, db.Conn, False, "1", 1, 11, 2026, 30, 11, 2026, _
+                        -1, -1, "", 0, 0, 0, 0, "T2", 2, layout, data, resultText), resultText)
+            cup = data.Select("MaterialID = '101'")(0)
+            Assert.Equal({"-2.5", "0", "9"}, {cup("StockColumn3"), cup("StockColumn4"), cup("Summary")})
+        Finally
+            db.Exec("DELETE FROM DocumentTypeGroup WHERE DocumentTypeGroupID = 4")
+        End Try
+
         Assert.False(StockCardModule.CreateStockCardForBackOffice(db.DbUtil, db.Conn, False, "1", 31, 2, 2026, 30, 11, 2026, _
                      -1, -1, "", 0, 0, 0, 0, "T2", 2, layout, data, resultText))
         Assert.Contains("ArgumentOutOfRange", resultText)
