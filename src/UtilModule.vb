@@ -64,7 +64,9 @@ Module UtilModule
             If dtDetail.Rows(i)("MaterialID") <> materialID Then Exit For '--------- CEK SETIAP MATERIAL
 
             ' u is small units per large unit. For example, with ratios 12 and 1 and amt 30, this
-            ' row shows "2" and 6 carries to the next row.
+            ' row shows "2" and 6 carries to the next row. A large ratio of 0 is written back as
+            ' 1, as MaterialAmountToSmallAmount does.
+            If dtDetail.Rows(i)("UnitLargeRatio") = 0 Then dtDetail.Rows(i)("UnitLargeRatio") = 1
             u = dtDetail.Rows(i)("UnitSmallRatio") / dtDetail.Rows(i)("UnitLargeRatio")
             ' A zero ratio is treated as 1 so the division below cannot fail.
             If u = 0 Then

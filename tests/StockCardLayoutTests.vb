@@ -74,6 +74,17 @@ Public Class StockCardLayoutTests
             db.Exec("DELETE FROM DocumentType WHERE DocumentTypeID = 41; DELETE FROM Document WHERE DocumentID = 41; DELETE FROM DocDetail WHERE DocumentID = 41")
         End Try
 
+        ' A pack of cups whose large ratio is not filled in (0) is taken as 1 large unit.
+        db.Insert("UnitLarge", 5, "Pack")
+        db.Insert("UnitRatio", 1, 5, 6, 0, 0)
+        Try
+            Assert.True(StockCardModule.CreateStockCardForBackOffice(db.DbUtil, db.Conn, False, "1", 1, 11, 2026, 30, 11, 2026, _
+                        -1, -1, "", 0, 0, 0, 0, "T2", 2, layout, data, resultText), resultText)
+            Assert.Equal("9 Box", data.Select("MaterialID = '101'")(0)("AmountInLargeUnit"))
+        Finally
+            db.Exec("DELETE FROM UnitRatio WHERE UnitLargeID = 5; DELETE FROM UnitLarge WHERE UnitLargeID = 5")
+        End Try
+
         ' A second sale group, with no documents: each sale group keeps its own column.
         db.Insert("DocumentTypeGroup", 4, "RTN", "Return", -1, 1)
         Try
