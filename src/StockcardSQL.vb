@@ -2238,7 +2238,7 @@ Class StockcardSQL
         strSql = "Select ssm.MaterialOrdering, dtg.DocumentTypeGroupID, dtg.ActualCost, sv.*, " & _
                  " Day(sv.StockCountWeekDate) as StockCountDay, " & _
                    "Month(sv.StockCountWeekDate) as StockCountMonth, " & _
-                   " Year(sv.StockCountWeekDate) as StockCountYear From StockcardSelectMaterial" & reportID & " ssm JOIN StockcardDocumentTypeGroup" & reportID & " dtg ON " & _
+                   " Year(sv.StockCountWeekDate) as StockCountYear From StockcardSelectMaterial" & reportID & " ssm JOIN DocumentTypeGroup dtg ON " & _
                    " dtg.Ordering = -1 JOIN GH_StockcardView" & reportID & " sv ON sv.MaterialID = ssm.MaterialID AND " & _
                    "  sv.DocumentTypeGroupID = dtg.DocumentTypeGroupID Order by sv.StockCountWeekDate, ssm.MaterialOrdering, dtg.Ordering "
 
