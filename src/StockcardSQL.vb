@@ -480,7 +480,7 @@ Class StockcardSQL
                                      " md.MaterialDeptCode, md.MaterialDeptName, m.MaterialID, MaterialCode, MaterialName, " & _
                                      " m.Deleted, 0, m.UnitSmallID From MaterialDept smd, Materials m, " & strTableName & ", " & _
                                      " StockMaterialGroupOrdering" & reportID & " mg, StockMaterialDeptOrdering" & reportID & " md, " & _
-                                     " StockMaterialOrdering" & reportID & " sm Where md.MaterialDeptID = m.MaterialDeptID AND " & _
+                                     " StockMaterialOrdering" & reportID & " sm Where smd.MaterialDeptID = m.MaterialDeptID AND " & _
                                      " m.Deleted = 0 AND mg.MaterialGroupID = md.MaterialGroupID AND " & _
                                      " md.MaterialDeptCode = smd.MaterialDeptCode AND m.MaterialID = sm.MaterialID AND " & _
                                      " m.MaterialID = msm.MaterialID AND msm.ProductLevelID IN (" & groupOfInvID & ") " & strGrouping & strJoinStockCountTypeID & strOrderingGroup

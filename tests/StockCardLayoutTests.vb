@@ -96,6 +96,17 @@ Public Class StockCardLayoutTests
             db.Exec("DELETE FROM DocumentTypeGroup WHERE DocumentTypeGroupID = 4")
         End Try
 
+        ' Grouped by the report's material grouping, listing the monthly-count materials: the cups
+        ' dept stands as sub-group 5 of grouping 1.
+        db.Insert("Report_Material_Grouping", 1, 5, "D11", "Cups and lids", 1)
+        Try
+            data = StockCardModule.StockcardViewDetail(db.DbUtil, db.Conn, layout, 1, True, False, "1", #11/1/2026#, #11/30/2026#, _
+                                                       -1, -1, "", 0, 0, 0, 0, "T2", 2)
+            Assert.Equal("-1|-1|101|102", Columns(data, "MaterialID"))
+        Finally
+            db.Exec("DELETE FROM Report_Material_Grouping")
+        End Try
+
         Assert.False(StockCardModule.CreateStockCardForBackOffice(db.DbUtil, db.Conn, False, "1", 31, 2, 2026, 30, 11, 2026, _
                      -1, -1, "", 0, 0, 0, 0, "T2", 2, layout, data, resultText))
         Assert.Contains("ArgumentOutOfRange", resultText)
