@@ -2283,7 +2283,7 @@ Class StockcardSQL
                  "DocumentType dt, StockcardSelectMaterial" & reportID & " m " & _
                  "Where d.DocumentID = dd.DocumentID AND " & _
                  "d.ShopID = dd.ShopID AND dt.DocumentTypeID = d.DocumentTypeID AND " & _
-                 "dt.ShopID = d.ShopID AND dt.LangID = 2 AND " & _
+                 "dt.ShopID = d.ShopID AND dt.LangID = " & langID & " AND dt.ComputerID = 0 AND " & _
                  " d.DocumentDate >= " & FormatDateForMySQL(dateFrom) & _
                  " AND d.DocumentDate <= " & FormatDateForMySQL(dateTo) & _
                  " AND " & _

@@ -39,5 +39,14 @@ Public Class StockCountTests
         ' The cup agrees; the lids are written in pieces, the flour in grams, and the straw, which
         ' has no unit row, in its small amount.
         Assert.Equal({"101|0|9|1", "102|1|20|2", "103|1|7|0", "201|1|5500|4"}, rows)
+
+        ' A second computer's copy of the receive type does not count the receipt twice.
+        db.Insert("DocumentType", 1, 1, 2, 1, "RV", "Receive", 1, 0)
+        Try
+            data = StockCardModule.CompareCurrentStockInDBAndStockCountForMonthlyStockDocument(db.DbUtil, db.Conn, 50, 1, 1, #11/1/2026#, #11/30/2026#, "T13")
+            Assert.Equal(0, data.Select("MaterialID = 101")(0)("UpdateInDB"))
+        Finally
+            db.Exec("DELETE FROM DocumentType WHERE ComputerID = 1")
+        End Try
     End Sub
 End Class
