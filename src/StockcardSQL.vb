@@ -230,7 +230,8 @@ Class StockcardSQL
                                   "Where ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID AND od.ProductID = mp.ProductID AND " & _
                                   " ot.SaleDate >= " & strDateFrom & " AND ot.SaleDate <= " & strDateTo & " AND ot.ShopID " & strGroupOfINV & " AND " & _
                                   " ot.TransactionStatusID IN (2,8) AND od.OrderStatusID IN (1,4,5) AND ot.ReceiptID <> 0 AND " & _
-                                  " od.ProductSetType IN (0,3,-4,-6) AND od.SaleMode = mp.SaleMode AND ot.StockInvID = mp.InventoryID " & _
+                                  " od.ProductSetType IN (0,3,-4,-6) AND od.SaleMode = mp.SaleMode AND ot.StockInvID = mp.InventoryID AND " & _
+                                  " mp.StartDate <= ot.SaleDate AND (mp.EndDate Is NULL OR mp.EndDate >= ot.SaleDate) " & _
                                   "Group By ot.TransactionID, ot.ComputerID, ot.TransactionStatusID, ot.ReceiptYear, ot.ReceiptMonth, " & _
                                   " ot.ReceiptID, ot.SaleDate, ot.ShopID, ot.CloseComputerID, mp.MaterialID, ot.UpdateDate "
         dbUtil.sqlExecute(strSql, objCnn)

@@ -120,6 +120,16 @@ Public Class StockCardDetailTests
         Assert.Equal({"RC2611/000015|-3|135|1", "RC2611/000016|-2|133|1"}, _
                      Lines(data.Select("DocumentTypeID = 20"), "DocumentNumber", "MovementAmount", "CurrentAmount", "IsReceipt"))
 
+        ' The coffee's recipe of 2025 took two cups: it ended before these sales and counts nothing.
+        db.Insert("PComponentGroup", 2, 1001, 1, #1/1/2025#, #12/31/2025#, 0)
+        db.Insert("ProductComponent", 2, 1001, 1, 101, 2)
+        Try
+            data = StockCardModule.StockcardViewDetailEachMaterial(db.DbUtil, db.Conn, "1", #11/1/2026#, #11/30/2026#, 101, True, 2, 1, 2, "T8")
+            Assert.Equal({"RC2611/000015|-3", "RC2611/000016|-2"}, Lines(data.Select("DocumentTypeID = 20"), "DocumentNumber", "MovementAmount"))
+        Finally
+            db.Exec("DELETE FROM PComponentGroup WHERE PGroupID = 2; DELETE FROM ProductComponent WHERE PGroupID = 2")
+        End Try
+
         ' The branch shop sells 4 coffees on the same day, on receipt 17: each sale document lists
         ' its own shop's receipts.
         db.AddDocument(42, 2, 20, #11/12/2026#, 101, 4, 102, 4)
