@@ -926,9 +926,9 @@ Module CompareStockReportModule
                                 ' stay. Example with ratio 1000 and format "#,##0.##": diff 1234
                                 ' becomes 1.23, sale -4567 becomes -4.57, and the percent is 123 /
                                 ' 4.57, about 26.91.
-                                If CDec(Format(compareStockShop.StockCountData.CompareWithSaleSmallAmount / unitSmallRatio, strMaterialQtyFormat)) <> 0 Then
+                                compareSaleSmallAmount = CDec(Format(compareStockShop.StockCountData.CompareWithSaleSmallAmount / unitSmallRatio, strMaterialQtyFormat))
+                                If compareSaleSmallAmount <> 0 Then
                                     variantSmallAmount = CDec(Format(compareStockShop.StockCountData.DiffSmallAmount / unitSmallRatio, strMaterialQtyFormat))
-                                    compareSaleSmallAmount = CDec(Format(compareStockShop.StockCountData.CompareWithSaleSmallAmount / unitSmallRatio, strMaterialQtyFormat))
                                     compareStockShop.StockCountData.CompareWithSaleSmallAmountPercent = (variantSmallAmount * 100) / Math.Abs(compareSaleSmallAmount)
 
                                     variantSmallAmount = CDec(Format(compareStockShop.StockCountData.CountSmallAmount / unitSmallRatio, strMaterialQtyFormat))
