@@ -18,7 +18,7 @@ Module CompareStockReportModule
 
         ' A value of 1 adds a transfer-in column after the transfer group and leaves out the
         ' ActualUse column. Any other value does the reverse.
-        Dim intDislpayStockForm As Integer = StockcardSQL.DisplayStockForm(dbUtil, docConn)
+        Dim intDisplayStockForm As Integer = StockcardSQL.DisplayStockForm(dbUtil, docConn)
 
         Dim dtGroup As DataTable = StockcardSQL.ListDocumentTypeGroup(dbUtil, docConn, False)
         Dim dtSaleDTGroup As DataTable = StockcardSQL.ListSaleDocumentTypeGroup(dbUtil, docConn)
@@ -27,7 +27,7 @@ Module CompareStockReportModule
         Dim i As Integer
 
         Dim intTransferDTGroupID As Integer
-        If intDislpayStockForm = 1 Then
+        If intDisplayStockForm = STOCKCARDFORM_DOROFORM Then
             intTransferDTGroupID = StockcardSQL.GetTransferDocumentTypeGroupIDForDoroForm(dbUtil, docConn)
         Else
             ' This 0 is never compared, because the transfer-in check also requires form 1.
@@ -57,7 +57,7 @@ Module CompareStockReportModule
                                                                     , columnName _
                                                                     , "Begin" _
                                                                     , "Begin" _
-                                                                    , 3 _
+                                                                    , StockCardColumn_Data.COLUMNTYPE_INITAMOUNT _
                                                                     ))
 
         Dim groupHeader As String
@@ -82,11 +82,11 @@ Module CompareStockReportModule
                                                                         , groupName _
                                                                         , groupHeader _
                                                                         , columnName _
-                                                                        , 1))
+                                                                        , StockCardColumn_Data.COLUMNTYPE_STOCKMOVEMENT))
 
             ' Only in display form 1 is the transfer-in column inserted, directly after the
             ' transfer group so the two sit side by side.
-            If intDislpayStockForm = 1 _
+            If intDisplayStockForm = STOCKCARDFORM_DOROFORM _
                             AndAlso dtGroup.Rows(i).Item("DocumentTypeGroupID") = intTransferDTGroupID Then
                 'Add movement TransferIn Column
                 groupHeader = "รับเข้าจากสาขา"
@@ -95,13 +95,13 @@ Module CompareStockReportModule
                 ' it follows. Example: transfer group 5 gives ID -5 and name StockColumn-5.
                 ' Movement data must carry rows under that negative ID for the column to show
                 ' amounts.
-                columnName = "StockColumn" & CStr(intTransferDTGroupID * -1)
+                columnName = "StockColumn" & (intTransferDTGroupID * -1)
                 stockColumnList.Add(StockCardColumn_Data.NewStockCardColumn(intTransferDTGroupID * -1 _
                                                                             , groupHeader _
                                                                             , groupName _
                                                                             , groupHeader _
                                                                             , columnName _
-                                                                            , 1))
+                                                                            , StockCardColumn_Data.COLUMNTYPE_STOCKMOVEMENT))
             End If
 
         Next
@@ -122,7 +122,7 @@ Module CompareStockReportModule
                                                                     , columnName _
                                                                     , "Ending" _
                                                                     , "Ending" _
-                                                                    , 4))
+                                                                    , StockCardColumn_Data.COLUMNTYPE_ENDINGAMOUNT))
 
         If displayOnlyUpToEnding Then
             Return stockColumnList
@@ -149,12 +149,12 @@ Module CompareStockReportModule
                                                                , columnName _
                                                                , "Summary" _
                                                                , "Summary" _
-                                                               , 5))
+                                                               , StockCardColumn_Data.COLUMNTYPE_SUMMARYAMOUNT))
 
         End If
 
 
-        Dim lngCount As Integer
+        Dim createSummaryColumn As Integer
 
         'Add Sale Column
         For i = 0 To dtSaleDTGroup.Rows.Count - 1
@@ -174,23 +174,23 @@ Module CompareStockReportModule
                                                                         , groupName _
                                                                         , groupHeader _
                                                                         , columnName _
-                                                                        , 2))
+                                                                        , StockCardColumn_Data.COLUMNTYPE_SALEMOVEMENT))
         Next
 
         ' This is the second place a summary column can be added, used when there is no settings
         ' row or the flag is 0. Together with the earlier branch, at most one summary column
         ' results.
         If dtDTGroupEndingColumn.Rows.Count = 0 Then
-            lngCount = 1
+            createSummaryColumn = 1
         Else
             If dtDTGroupEndingColumn.Rows(0).Item("IsAllSummaryColumnDisplayBeforeVariance") = 0 Then
-                lngCount = 1
+                createSummaryColumn = 1
             Else
-                lngCount = 0
+                createSummaryColumn = 0
             End If
         End If
 
-        If lngCount = 1 Then
+        If createSummaryColumn = 1 Then
             'Add All Summary Column
             columnName = ""
             If dtDTGroupEndingColumn.Rows.Count <> 0 Then
@@ -207,11 +207,11 @@ Module CompareStockReportModule
                                                                , columnName _
                                                                , "Summary" _
                                                                , "Summary" _
-                                                               , 5))
+                                                               , StockCardColumn_Data.COLUMNTYPE_SUMMARYAMOUNT))
         End If
 
         ' ActualUse is shown only outside display form 1.
-        If intDislpayStockForm <> 1 Then
+        If intDisplayStockForm <> STOCKCARDFORM_DOROFORM Then
             'Add Final Amount Column
             columnName = ""
             If dtDTGroupEndingColumn.Rows.Count <> 0 Then
@@ -228,7 +228,7 @@ Module CompareStockReportModule
                                                                , columnName _
                                                                , "ActualUse" _
                                                                , "ActualUse" _
-                                                               , 6))
+                                                               , StockCardColumn_Data.COLUMNTYPE_ACTUALUSE))
         End If
 
         'Add Mapping Column
@@ -239,12 +239,12 @@ Module CompareStockReportModule
             groupHeader = "Not In Mapping"
             groupName = "Not In Mapping"
             columnName = "Not In Mapping"
-            stockColumnList.Add(StockCardColumn_Data.NewStockCardColumn(-99 _
+            stockColumnList.Add(StockCardColumn_Data.NewStockCardColumn(StockCardColumn_Data.COLUMNTYPE_UNKNOWNMAPPING _
                                                                         , groupHeader _
                                                                         , groupName _
                                                                         , groupHeader _
                                                                         , columnName _
-                                                                        , -99))
+                                                                        , StockCardColumn_Data.COLUMNTYPE_UNKNOWNMAPPING))
         End If
         Return stockColumnList
     End Function
@@ -277,22 +277,22 @@ Module CompareStockReportModule
             Select Case column.ColumnType
                 ' Movement columns are found by type when amounts are filled in, so no index is
                 ' kept.
-                Case 1
-                Case 3
+                Case StockCardColumn_Data.COLUMNTYPE_STOCKMOVEMENT
+                Case StockCardColumn_Data.COLUMNTYPE_INITAMOUNT
                     colInitAmount = loopIndex
                     ' Assumes movement columns follow Begin directly. With no movement groups,
                     ' this index points at Ending.
                     colStartMovementAmount = loopIndex + 1
-                Case 4
+                Case StockCardColumn_Data.COLUMNTYPE_ENDINGAMOUNT
                     colEndingAmount = loopIndex
-                Case 2
+                Case StockCardColumn_Data.COLUMNTYPE_SALEMOVEMENT
                     colSaleAmount = loopIndex
-                Case 5
+                Case StockCardColumn_Data.COLUMNTYPE_SUMMARYAMOUNT
                     colSummaryAmount = loopIndex
-                Case 6
+                Case StockCardColumn_Data.COLUMNTYPE_ACTUALUSE
                     colActualUse = loopIndex
 
-                Case -99
+                Case StockCardColumn_Data.COLUMNTYPE_UNKNOWNMAPPING
                     colUnknownMapping = loopIndex
             End Select
         Next
@@ -353,8 +353,8 @@ Module CompareStockReportModule
         Dim compareSaleSmallAmount As Decimal
         Dim variantSmallAmount As Decimal
 
-        Dim intLoopDocumentTypeGroup As Integer
-        Dim colWasteDTGroupID() As Integer
+        Dim docTypeGroupForCompare As Integer
+        Dim docTypeGroupForWaste() As Integer
 
         Dim dtTable_MaterialDetail As DataTable
         Dim dtTable_Unit As DataTable
@@ -446,10 +446,10 @@ Module CompareStockReportModule
 
             ' Starts as an empty array rather than Nothing, so the Length loop over waste groups
             ' runs zero times when no groups are filled in.
-            ReDim colWasteDTGroupID(-1)
-            ' The returned group ID is the one summed into compareSaleAmount. colWasteDTGroupID
+            ReDim docTypeGroupForWaste(-1)
+            ' The returned group ID is the one summed into compareSaleAmount. docTypeGroupForWaste
             ' receives the groups summed into compareWasteAmount.
-            intLoopDocumentTypeGroup = StockcardSQL.GH_GetDocumentTypeGroupForCompare(dbUtil, docConn, colWasteDTGroupID)
+            docTypeGroupForCompare = StockcardSQL.GH_GetDocumentTypeGroupForCompare(dbUtil, docConn, docTypeGroupForWaste)
 
             'Remove Temp Table
             StockcardSQL.DropGHStockcardSummaryTempTable(dbUtil, docConn, reportID)
@@ -648,7 +648,7 @@ Module CompareStockReportModule
                         If colInitAmount <> -1 Then
                             'Add Init Amount To Table
                             compareStockShop.StockCardList.Add(StockCard_Data.NewStockCardData(stockCardColumnList.Item(colInitAmount).ColumnGroupName _
-                                                                                                   , 3 _
+                                                                                                   , StockCardColumn_Data.COLUMNTYPE_INITAMOUNT _
                                                                                                , strDisplayText _
                                                                                                , initAmount _
                                                                                                ))
@@ -661,7 +661,7 @@ Module CompareStockReportModule
                         'Insert Movement Amount
                         For Each column In stockCardColumnList
                             Select Case column.ColumnType
-                                Case 1
+                                Case StockCardColumn_Data.COLUMNTYPE_STOCKMOVEMENT
                                     strSQLFilter = "DocumentTypeGroupID = " & column.DocumentTypeGroupID _
                                                         & " AND MaterialID = " & stockcardRow.MaterialData.MaterialID _
                                                         & " AND ProductLevelID = " & compareStockShop.InventoryID _
@@ -705,8 +705,8 @@ Module CompareStockReportModule
                                     'Calculate compareSmallAmount
                                     SetSmallAmountForCompareSaleAndWaste(column.DocumentTypeGroupID _
                                                                          , movementAmount _
-                                                                         , intLoopDocumentTypeGroup _
-                                                                         , colWasteDTGroupID _
+                                                                         , docTypeGroupForCompare _
+                                                                         , docTypeGroupForWaste _
                                                                          , compareSaleAmount _
                                                                          , compareWasteAmount _
                                                                          )
@@ -731,7 +731,7 @@ Module CompareStockReportModule
                             'Insert Sale Amount
                             For Each column In stockCardColumnList
                                 Select Case column.ColumnType
-                                    Case 2
+                                    Case StockCardColumn_Data.COLUMNTYPE_SALEMOVEMENT
                                         strSQLFilter = "DocumentTypeGroupID = " & column.DocumentTypeGroupID _
                                                 & " AND MaterialID = " & stockcardRow.MaterialData.MaterialID _
                                                 & " AND ProductLevelID = " & compareStockShop.InventoryID _
@@ -768,8 +768,8 @@ Module CompareStockReportModule
                                         'Calculate compareSmallAmount
                                         SetSmallAmountForCompareSaleAndWaste(column.DocumentTypeGroupID _
                                                                              , movementAmount _
-                                                                             , intLoopDocumentTypeGroup _
-                                                                             , colWasteDTGroupID _
+                                                                             , docTypeGroupForCompare _
+                                                                             , docTypeGroupForWaste _
                                                                              , compareSaleAmount _
                                                                              , compareWasteAmount _
                                                                              )
@@ -800,7 +800,7 @@ Module CompareStockReportModule
                             If colUnknownMapping <> -1 Then
                                 'Add Mapping Column
 
-                                strSQLFilter = "DocumentTypeGroupID = " & -99 _
+                                strSQLFilter = "DocumentTypeGroupID = " & StockCardColumn_Data.COLUMNTYPE_UNKNOWNMAPPING _
                                                     & " AND MaterialID = " & stockcardRow.MaterialData.MaterialID _
                                                     & " AND ProductLevelID = " & compareStockShop.InventoryID _
                                                     & " AND StockCountDay = " & stockcardRow.MaterialData.DocumentDate.Day _
@@ -819,7 +819,7 @@ Module CompareStockReportModule
                                     strDisplayText = Format(movementAmount / unitSmallRatio, strMaterialQtyFormat)
 
                                     compareStockShop.StockCardList.Add(StockCard_Data.NewStockCardData(stockCardColumnList.Item(colUnknownMapping).ColumnGroupName _
-                                                             , -99 _
+                                                             , StockCardColumn_Data.COLUMNTYPE_UNKNOWNMAPPING _
                                                              , strDisplayText _
                                                              , movementAmount _
                                                              ))
@@ -932,11 +932,9 @@ Module CompareStockReportModule
                                     compareStockShop.StockCountData.CompareWithSaleSmallAmountPercent = (variantSmallAmount * 100) / Math.Abs(compareSaleSmallAmount)
 
                                     variantSmallAmount = CDec(Format(compareStockShop.StockCountData.CountSmallAmount / unitSmallRatio, strMaterialQtyFormat))
-                                    compareSaleSmallAmount = CDec(Format(compareStockShop.StockCountData.CompareWithSaleSmallAmount / unitSmallRatio, strMaterialQtyFormat))
                                     compareStockShop.StockCountData.CompareWithStockAndSaleSmallAmountPercent = (variantSmallAmount * 100) / Math.Abs(compareSaleSmallAmount)
 
                                     variantSmallAmount = CDec(Format(compareStockShop.StockCountData.CompareWithWasteSmallAmount / unitSmallRatio, strMaterialQtyFormat))
-                                    compareSaleSmallAmount = CDec(Format(compareStockShop.StockCountData.CompareWithSaleSmallAmount / unitSmallRatio, strMaterialQtyFormat))
                                     compareStockShop.StockCountData.CompareWithWasteAndSaleSmallAmountPercent = (variantSmallAmount * 100) / Math.Abs(compareSaleSmallAmount)
                                 End If
                             Else
