@@ -38,8 +38,8 @@ Public Class StockCardModule
     Public Const COLUMNTYPE_UNKNOWNMAPPING As Integer = -99
 
     ''' <summary>
-    ''' Values for the LineType column of the in/out ledger. Group and dept header lines both use
-    ''' LINETYPE_MATERIALGROUPDEPT.
+    ''' Values for the LineType column of the in/out ledger and of one material's card. Group and
+    ''' dept header lines both use LINETYPE_MATERIALGROUPDEPT.
     ''' </summary>
     Public Const LINETYPE_INITAMOUNT As Integer = 1
     Public Const LINETYPE_MOVEMENTAMOUNT As Integer = 2
@@ -91,7 +91,7 @@ Public Class StockCardModule
         Dim columnName As String
         Dim shopMappingDocTypeGrouping As Integer
 
-        If displayStockForm = 1 Then
+        If displayStockForm = STOCKCARDFORM_DOROFORM Then
             ' Only display form 1 adds a second column for receipts from shops next to this
             ' transfer group; other forms use 0 here.
             shopMappingDocTypeGrouping = StockcardSQL.GetTransferDocumentTypeGroupIDForDoroForm(dbUtil, docConn)
@@ -145,7 +145,7 @@ Public Class StockCardModule
                                                dtDocGroup.Rows(i).Item("Ordering"), _
                                                COLUMNTYPE_STOCKMOVEMENT)
 
-            If displayStockForm = 1 Then
+            If displayStockForm = STOCKCARDFORM_DOROFORM Then
                 If dtDocGroup.Rows(i).Item("DocumentTypeGroupID") = shopMappingDocTypeGrouping Then
                     'Receive Stock From Shop
                     groupHeader = "รับเข้าจากสาขา"
@@ -275,7 +275,7 @@ Public Class StockCardModule
 
         ' Display form 1 has no actual-use column, so colActualUse stays -1 and actual use is not
         ' written for that form.
-        If displayStockForm <> 1 Then
+        If displayStockForm <> STOCKCARDFORM_DOROFORM Then
             columnName = ""
             If dtDocGroupEndingColumn.Rows.Count <> 0 Then
                 If Not IsDBNull(dtDocGroupEndingColumn.Rows(0).Item("ActualUseColumnName")) Then
@@ -451,8 +451,7 @@ Public Class StockCardModule
                                                ByVal materialGroupID As Integer, ByVal materialDeptID As Integer, ByVal materialCode As String, _
                                                ByVal orderingType As Integer, ByVal orderGroup As Integer, ByVal orderDept As Integer, ByVal orderMaterial As Integer, _
                                                ByVal reportID As String, ByVal numberDecimalInFormat As Integer) As DataTable
-        ' Uses stock card grouping type 0.
-        Return StockcardViewDetail(dbUtil, docConn, dtStockcardColumn, 0, isListMaterialFromMonthlyStock, _
+        Return StockcardViewDetail(dbUtil, docConn, dtStockcardColumn, VIEWSTOCKTYPE_GROUPBYMATERIALGROUPINDB, isListMaterialFromMonthlyStock, _
                                    viewOnlyMaterialHasMovement, _
                                    groupOfInvID, dateFrom, dateTo, materialGroupID, materialDeptID, materialCode, _
                                    orderingType, orderGroup, orderDept, orderMaterial, reportID, numberDecimalInFormat)
@@ -879,7 +878,7 @@ Public Class StockCardModule
 
             stepText = "Create Temp Table : "
             Call StockcardSQL.CreateStockcardSummaryTempTable(dbUtil, docConn, _
-                                                   0, 0, GlobalVariable.LISTMATERIAL_ALL, 0, _
+                                                   VIEWSTOCKTYPE_GROUPBYMATERIALGROUPINDB, STOCKCARDFORM_DEFAULT, GlobalVariable.LISTMATERIAL_ALL, 0, _
                                                    ViewStockCardType.SummaryMaterialForEachDate, groupOfInvID, dateFrom, dateTo, _
                                                    materialGroupID, materialDeptID, materialCode, _
                                                    0, 0, 1, _
@@ -1475,7 +1474,7 @@ Public Class StockCardModule
                                                     ByVal reportID As String, _
                                                     ByRef dtStockData As DataTable, _
                                                     ByRef errorText As String) As Boolean
-        Return StockcardInOutViewDetail(dbUtil, docConn, 0, isListMaterialFromMonthlyStock, viewStockType, _
+        Return StockcardInOutViewDetail(dbUtil, docConn, VIEWSTOCKTYPE_GROUPBYMATERIALGROUPINDB, isListMaterialFromMonthlyStock, viewStockType, _
                                     viewOnlyMaterialHasMovement, _
                                     invID, _
                                     dateFrom, dateTo, _
@@ -1564,7 +1563,7 @@ Public Class StockCardModule
 
             stepText = "Create Summary Temp Table"
             Call StockcardSQL.CreateStockcardSummaryTempTable(dbUtil, docConn, _
-                                                stockCardGroupingType, 0, viewStockType_Integer, 0, _
+                                                stockCardGroupingType, STOCKCARDFORM_DEFAULT, viewStockType_Integer, 0, _
                                                    viewStockType, invID, dateFrom, dateTo, _
                                                    materialGroupID, materialDeptID, materialCode, _
                                                    0, 0, langID, _
@@ -1673,7 +1672,7 @@ Public Class StockCardModule
                 displayMovementAmount = Format(balanceAmount / unitRatio, displayFormat)
 
                 stepText = "Insert Init Amount."
-                ' The opening line passes the raw opening in DocumentAmount and DocumentTypeID 7.
+                ' The opening line passes the raw opening in DocumentAmount and the monthly stock type.
                 ' Its In column holds the caption text rather than a number, and its balance
                 ' column holds the opening.
                 Call InsertDataIntoStockInOutDataTable(dtStockData, _
@@ -1687,7 +1686,7 @@ Public Class StockCardModule
                                                dtInitData.Rows(i).Item("MaterialCode"), _
                                                dtInitData.Rows(i).Item("MaterialName"), _
                                                Nothing, displayDocHeader, displayInAmount, displayOutAmount, displayMovementAmount, largeUnitName, balanceAmount, _
-                                               0, 0, 7, "", LINETYPE_INITAMOUNT) 'Insert Init Amount.               
+                                               0, 0, DOCUMENTTYPE_MONTHLYSTOCK, "", LINETYPE_INITAMOUNT) 'Insert Init Amount.               
 
                 ' Same single walk as the summary view: dtMovement must be sorted by material in
                 ' the same order as dtInitData.
@@ -1707,8 +1706,8 @@ Public Class StockCardModule
                     movementDate = dtMovement.Rows(j).Item("DocumentDate")
 
                     Select Case dtMovement.Rows(j).Item("DocumentTypeID")
-                        Case 8
-                            ' Document type 8 is numbered with the receipt header format. All
+                        Case DOCUMENTTYPE_RECEIPT
+                            ' A receipt is numbered with the receipt header format. All
                             ' other types use the document header with the year setting, plus the
                             ' template code when that option is on.
                             displayDocNumber = GetReceiptHeader(dtMovement.Rows(j).Item("DocumentTypeHeader"), dtMovement.Rows(j).Item("DocumentYear"), dtMovement.Rows(j).Item("DocumentMonth"), dtMovement.Rows(j).Item("DocumentNumber"))
@@ -2234,14 +2233,14 @@ Public Class StockCardModule
         actualUse = initAmount / unitRatio
         displayMovementAmount = Format(initAmount / unitRatio, displayFormat)
         displayCurrentAmount = Format(initAmount / unitRatio, displayFormat)
-        ' The opening line uses DocumentTypeID 10 and LineType 1; movement lines use LineType 2.
+        ' The opening line uses the transfer stock type (the month's opening document).
         ' Nothing passed for the Date parameter arrives as Date.MinValue, not DBNull.
         Call InsertDataIntoStockCardEachMaterialDataTable(dtStockCard, _
                                                           displayMovementType, _
                                                           movementAmount, _
                                                           onHandAmount, _
                                                           unitLargeName, _
-                                                          initAmount, 10, 0, 0, 0, 0, Nothing, 0, 1, _
+                                                          initAmount, DOCUMENTTYPE_TRANSFERSTOCK, 0, 0, 0, 0, Nothing, 0, LINETYPE_INITAMOUNT, _
                                                           displayMovementAmount, displayCurrentAmount, largeUnitName, actualUse)
         ' amountLeft is the running balance in small units and starts from the opening amount.
         amountLeft = amountLeft + initAmount
@@ -2253,7 +2252,7 @@ Public Class StockCardModule
 
             includeInOnHand = True
             Select Case dtMovement.Rows(i).Item("DocumentTypeID")
-                Case 20 'SaleDocGroupID Sale จาก dgStockMovementType
+                Case DOCUMENTTYPE_SALE 'SaleDocGroupID Sale จาก dgStockMovementType
                     displayDocHeader = GlobalVariable.strText_EachMaterial_MovementFromSale
                     displayMovementType = ""
                     If displayReceiptNoForSaleDocument = True Then
@@ -2264,7 +2263,7 @@ Public Class StockCardModule
                         Call InsertSaleRecieptNoInStockcardViewEachMaterial(dtMovement.Rows(i).Item("DocumentTypeID"), dtMovement.Rows(i).Item("DocumentTypeGroupID"), dtSaleReceipt, movementDate, displayFormat, unitLargeName, largeUnitName, unitRatio, amountLeft, dtStockCard, dtMovement.Rows(i).Item("ShopID"))
                         includeInOnHand = False
                     End If
-                Case 21 'VoidGroupID Void จาก dgStockMovementType
+                Case DOCUMENTTYPE_VOID 'VoidGroupID Void จาก dgStockMovementType
                     displayDocHeader = GlobalVariable.strText_EachMaterial_MovementFromVoid
                     displayMovementType = ""
                     If displayReceiptNoForSaleDocument = True Then
@@ -2304,7 +2303,7 @@ Public Class StockCardModule
                                                                  dtMovement.Rows(i).Item("StockAmount"), _
                                                                  dtMovement.Rows(i).Item("DocumentTypeID"), displayDocHeader, _
                                                                  dtMovement.Rows(i).Item("DocumentID"), _
-                                                                 dtMovement.Rows(i).Item("ShopID"), dtMovement.Rows(i).Item("DocumentTypeGroupID"), movementDate, 0, 2, _
+                                                                 dtMovement.Rows(i).Item("ShopID"), dtMovement.Rows(i).Item("DocumentTypeGroupID"), movementDate, 0, LINETYPE_MOVEMENTAMOUNT, _
                                                                  displayMovementAmount, displayCurrentAmount, largeUnitName, actualUse)
             End If
         Next
@@ -2341,13 +2340,13 @@ Public Class StockCardModule
         Dim selectCriteria As String
 
         Select Case documentTypeID
-            Case 20 'SaleDocGroupID Sale จาก dgStockMovementType
+            Case DOCUMENTTYPE_SALE 'SaleDocGroupID Sale จาก dgStockMovementType
                 ' A sale line subtracts UseAmount from stock and a void line adds it back.
                 ' Example: UseAmount 3 becomes -3 for a sale and +3 for a void.
                 changeSignOfAmount = -1
                 displayDocHeader = GlobalVariable.strText_EachMaterial_MovementFromSale
                 selectCriteria = " "
-            Case 21 'VoidGroupID Void จาก dgStockMovementType
+            Case DOCUMENTTYPE_VOID 'VoidGroupID Void จาก dgStockMovementType
                 changeSignOfAmount = 1
                 displayDocHeader = GlobalVariable.strText_EachMaterial_MovementFromVoid
                 ' Void documents match only receipts whose TransactionStatusID is 8. Sale
@@ -2396,7 +2395,7 @@ Public Class StockCardModule
                                                                  quantity, _
                                                                  documentTypeID, displayDocHeader, _
                                                                  rowsFound(i).Item("TransactionID"), _
-                                                                 rowsFound(i).Item("ComputerID"), documentTypeGroupID, docDate, 1, 2, _
+                                                                 rowsFound(i).Item("ComputerID"), documentTypeGroupID, docDate, 1, LINETYPE_MOVEMENTAMOUNT, _
                                                                  displayQuantityAmount, displayCurrentAmount, _
                                                                  materialDisplayUnitName, actualUse)
         Next
@@ -2510,7 +2509,7 @@ Public Class StockCardModule
                                            "Begining", _
                                            "Begining", _
                                            0, _
-                                           3)
+                                           COLUMNTYPE_INITAMOUNT)
         'End of Create Initial Amount Column Data.
 
         'Create StockPosting Movement Column Data.
@@ -2740,7 +2739,7 @@ Public Class StockCardModule
         End Select
 
         Call StockcardSQL.CreateStockcardSummaryTempTable(dbUtil, docConn, _
-                                               0, 0, viewStockType, stockCountTypeID, _
+                                               VIEWSTOCKTYPE_GROUPBYMATERIALGROUPINDB, STOCKCARDFORM_DEFAULT, viewStockType, stockCountTypeID, _
                                                ViewStockCardType.Summary, invID, dateFrom, dateTo, _
                                                -1, -1, "", _
                                                currentStockCountDocID, currentStockCountDocShopID, _
@@ -2772,9 +2771,6 @@ Public Class StockCardModule
             '-----------------------------------------------------------------
 
             materialID = dtInitData.Rows(i).Item("MaterialID")
-            unitPosition = -1
-            unitRatio = 1
-
             unitPosition = -1
             unitRatio = 1
             For j = 0 To dtMaterialUnit.Rows.Count - 1
@@ -2988,7 +2984,7 @@ Public Class StockCardModule
         End Select
 
         Call StockcardSQL.CreateStockcardSummaryTempTable(dbUtil, docConn, _
-                                        0, 0, viewStockType, stockCountTypeID, _
+                                        VIEWSTOCKTYPE_GROUPBYMATERIALGROUPINDB, STOCKCARDFORM_DEFAULT, viewStockType, stockCountTypeID, _
                                            ViewStockCardType.Summary, invID, dateFrom, dateTo, _
                                            -1, -1, "", _
                                            currentStockCountDocID, currentStockCountDocShopID, _
@@ -3234,9 +3230,7 @@ Public Class StockCardModule
 #End Region
     Public Shared Sub GH_CalculateSummaryMaterialPerDocumentType(ByVal dbUtil As CDBUtil, _
                                                 ByVal docConn As MySqlConnection, ByVal logFileName As String)
-        ' Both date arguments are the time-only literal #12:00:00 AM#, which in VB equals
-        ' Date.MinValue (1 January 0001 at midnight).
-        StockcardSQL.GH_CalculateDataToSummaryMaterialPerDocumentType(dbUtil, docConn, #12:00:00 AM#, #12:00:00 AM#, "", True, logFileName)
+        StockcardSQL.GH_CalculateDataToSummaryMaterialPerDocumentType(dbUtil, docConn, Date.MinValue, Date.MinValue, "", True, logFileName)
     End Sub
     Public Shared Function GH_CompareStockcardAndStockCount_Summary_Report(ByVal dbUtil As CDBUtil, ByVal docConn As MySqlConnection, _
                                                                            ByVal isForSummaryCompareReport As Boolean, _
