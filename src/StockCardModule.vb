@@ -501,13 +501,13 @@ Public Class StockCardModule
         Dim movementRow As Integer
         Dim saleRow As Integer
 
-        Dim movementAmount As Decimal
+        Dim actualUseAmount As Decimal
         Dim initAmount As Decimal
         Dim amountLeft As Decimal
         Dim unitRatio As Decimal
-        Dim actualCost As Decimal
+        Dim movementAmount As Decimal
         Dim displayStockForm As Integer
-        Dim groupID As Integer
+        Dim groupIndex As Integer
         Dim currentGroupID As Integer
         Dim currentDeptID As Integer
         Dim materialID As Integer
@@ -658,9 +658,9 @@ Public Class StockCardModule
                 '======================================================================================
 
                 'Insert Movement Amount and Sale Amount
-                groupID = 0
+                groupIndex = 0
                 amountLeft = 0
-                movementAmount = 0
+                actualUseAmount = 0
                 stepText = "Insert Material Movement Into StockCard : " & dtInitData.Rows(i).Item("MaterialName")
                 ' dtMovement is walked once across all materials, starting where the previous
                 ' material stopped. This works only when dtMovement and dtInitData are sorted by
@@ -678,31 +678,31 @@ Public Class StockCardModule
                     End If
 
                     If Not IsDBNull(dtMovement.Rows(j).Item("MovementAmount")) Then
-                        actualCost = dtMovement.Rows(j).Item("MovementAmount")
+                        movementAmount = dtMovement.Rows(j).Item("MovementAmount")
                     Else
-                        actualCost = 0
+                        movementAmount = 0
                     End If
 
                     '======================================================================================
-                    tmpNumberText = Format(actualCost / unitRatio, displayFormat)
+                    tmpNumberText = Format(movementAmount / unitRatio, displayFormat)
                     If colStartMovementAmount <> -1 Then
                         ' Movement amounts are placed by position, not by group ID. The k-th
                         ' movement row of this material goes into the k-th column after the
                         ' opening column. dtMovement must therefore hold, for each material, one
                         ' row per stock-movement column, in the same order as those columns.
                         ' Otherwise amounts land under the wrong heading.
-                        rowInsert.Item(dtStockcardColumn.Rows(colStartMovementAmount + groupID).Item("ColumnName")) = tmpNumberText
+                        rowInsert.Item(dtStockcardColumn.Rows(colStartMovementAmount + groupIndex).Item("ColumnName")) = tmpNumberText
                     End If
                     '======================================================================================
-                    amountLeft = amountLeft + actualCost
+                    amountLeft = amountLeft + movementAmount
 
                     ' Only rows whose ActualCost column is above zero count toward actual use. The
                     ' value added is the row's MovementAmount, not its ActualCost.
                     If dtMovement.Rows(j).Item("ActualCost") > 0 Then
-                        movementAmount = movementAmount + actualCost
+                        actualUseAmount = actualUseAmount + movementAmount
                     End If
 
-                    groupID = groupID + 1
+                    groupIndex = groupIndex + 1
                 Next
 
                 ' The ending column is the opening plus every stock-movement amount as stored,
@@ -712,7 +712,7 @@ Public Class StockCardModule
                 rowInsert.Item(dtStockcardColumn.Rows(colEndingAmount).Item("ColumnName")) = Format(amountLeft / unitRatio, displayFormat)
 
                 stepText = "Insert Material Sale Detail Into StockCard : " & dtInitData.Rows(i).Item("MaterialName")
-                groupID = 0
+                groupIndex = 0
                 ' Sales are walked the same way as movements, from saleRow. Sale rows must be in
                 ' the same material order and in sale-column order.
                 For j = saleRow To dtSale.Rows.Count - 1
@@ -723,27 +723,27 @@ Public Class StockCardModule
                     End If
 
                     If Not IsDBNull(dtSale.Rows(j).Item("MovementAmount")) Then
-                        actualCost = dtSale.Rows(j).Item("MovementAmount")
+                        movementAmount = dtSale.Rows(j).Item("MovementAmount")
                     Else
-                        actualCost = 0
+                        movementAmount = 0
                     End If
 
                     '======================================================================================
-                    tmpNumberText = Format(actualCost / unitRatio, displayFormat)
+                    tmpNumberText = Format(movementAmount / unitRatio, displayFormat)
                     If colSaleAmount <> -1 Then
-                        ' Sale amounts go to colSaleAmount + groupID. colSaleAmount holds the
+                        ' Sale amounts go to colSaleAmount + groupIndex. colSaleAmount holds the
                         ' index of the first sale column, and the sale groups follow it.
-                        rowInsert.Item(dtStockcardColumn.Rows(colSaleAmount + groupID).Item("ColumnName")) = tmpNumberText
+                        rowInsert.Item(dtStockcardColumn.Rows(colSaleAmount + groupIndex).Item("ColumnName")) = tmpNumberText
                     End If
                     '======================================================================================
 
-                    amountLeft = amountLeft + actualCost
+                    amountLeft = amountLeft + movementAmount
 
                     If dtSale.Rows(j).Item("ActualCost") > 0 Then
-                        movementAmount = movementAmount + actualCost
+                        actualUseAmount = actualUseAmount + movementAmount
                     End If
 
-                    groupID = groupID + 1
+                    groupIndex = groupIndex + 1
                 Next
 
                 ' The summary is the ending plus all sale amounts. Continuing the example, ending
@@ -755,7 +755,7 @@ Public Class StockCardModule
                 ' Actual use covers movement and sale amounts from rows with a positive
                 ' ActualCost, shown with the same unit ratio.
                 If colActualUse <> -1 Then
-                    rowInsert.Item(dtStockcardColumn.Rows(colActualUse).Item("ColumnName")) = Format(movementAmount / unitRatio, displayFormat)
+                    rowInsert.Item(dtStockcardColumn.Rows(colActualUse).Item("ColumnName")) = Format(actualUseAmount / unitRatio, displayFormat)
                 End If
 
                 '======================================================================================
@@ -766,11 +766,11 @@ Public Class StockCardModule
                     rowForUnknownMapping = dtMovement.Select(selectStatement)
                     If rowForUnknownMapping.Length > 0 Then
                         If Not IsDBNull(rowForUnknownMapping(0).Item("MovementAmount")) Then
-                            actualCost = rowForUnknownMapping(0).Item("MovementAmount")
+                            movementAmount = rowForUnknownMapping(0).Item("MovementAmount")
                         Else
-                            actualCost = 0
+                            movementAmount = 0
                         End If
-                        tmpNumberText = Format(actualCost / unitRatio, displayFormat)
+                        tmpNumberText = Format(movementAmount / unitRatio, displayFormat)
                         ' The unknown-mapping amount is shown here only: its movement row was
                         ' already walked above, so ending, summary and actual use hold it.
                         rowInsert.Item(dtStockcardColumn.Rows(colUnknownMapping).Item("ColumnName")) = tmpNumberText
@@ -826,13 +826,12 @@ Public Class StockCardModule
 
         Dim i As Integer
 
-        Dim movementAmount As Decimal
+        Dim actualUseAmount As Decimal
         Dim initAmount As Decimal
         Dim amountLeft As Decimal
-        Dim actualUse As Decimal
+        Dim columnTotal As Decimal
         Dim unitRatio As Decimal
-        Dim actualCost As Decimal
-        Dim dateMaterialTemp As Decimal
+        Dim movementAmount As Decimal
         Dim groupID As Integer
         Dim currentDeptID As Integer
         Dim materialID As Integer
@@ -1010,7 +1009,7 @@ Public Class StockCardModule
                     ' body, ready for the next date.
                     startBalanceAmount = 0
                     amountLeft = 0
-                    movementAmount = 0
+                    actualUseAmount = 0
 
                     stepText = "Insert Material Movement Into StockCard : " & dtInitData.Rows(i).Item("MaterialName") & ", Date = " & Format(viewDate, "dd/MM/yyyy")
                     ' Unlike the summary view, each movement column is looked up by its own
@@ -1023,37 +1022,37 @@ Public Class StockCardModule
                         rowsFound = dtMovement.Select(tmpNumberText)
                         If rowsFound.Length > 0 Then
                             If Not IsDBNull(rowsFound(0).Item("MovementAmount")) Then
-                                actualCost = rowsFound(0).Item("MovementAmount")
+                                movementAmount = rowsFound(0).Item("MovementAmount")
                             Else
-                                actualCost = 0
+                                movementAmount = 0
                             End If
 
                             '======================================================================================
-                            tmpNumberText = Format(actualCost / unitRatio, displayFormat)
+                            tmpNumberText = Format(movementAmount / unitRatio, displayFormat)
                             If colStartMovementAmount <> -1 Then
                                 rowInsert.Item(tmpDRMovementsFound(j).Item("ColumnName")) = tmpNumberText
                             End If
                             '======================================================================================
-                            amountLeft = amountLeft + actualCost
+                            amountLeft = amountLeft + movementAmount
                             ' Zero amounts leave the totals row unchanged. Nonzero amounts are
                             ' added to the column's running sum across all days. The cell was
                             ' seeded with 0 (stored as "0" in the String column) and is converted
                             ' back to a number before each addition.
-                            If actualCost <> 0 Then
-                                dateMaterialTemp = rMaterialForEachDate.Item(tmpDRMovementsFound(j).Item("ColumnName"))
-                                rMaterialForEachDate.Item(tmpDRMovementsFound(j).Item("ColumnName")) = dateMaterialTemp + actualCost
+                            If movementAmount <> 0 Then
+                                columnTotal = rMaterialForEachDate.Item(tmpDRMovementsFound(j).Item("ColumnName"))
+                                rMaterialForEachDate.Item(tmpDRMovementsFound(j).Item("ColumnName")) = columnTotal + movementAmount
                             End If
                             If rowsFound(0).Item("ActualCost") > 0 Then
-                                movementAmount = movementAmount + actualCost
+                                actualUseAmount = actualUseAmount + movementAmount
                             End If
                         Else
 
                             ' With no row for this group and day, the column shows a formatted
                             ' zero and nothing is added to the balance or the totals row.
-                            actualCost = 0
+                            movementAmount = 0
 
                             '======================================================================================
-                            tmpNumberText = Format(actualCost / unitRatio, displayFormat)
+                            tmpNumberText = Format(movementAmount / unitRatio, displayFormat)
                             rowInsert.Item(tmpDRMovementsFound(j).Item("ColumnName")) = tmpNumberText
 
                         End If
@@ -1069,20 +1068,20 @@ Public Class StockCardModule
                         rowsFoundForUnknownMapping = dtMovement.Select(tmpNumberText)
                         If rowsFoundForUnknownMapping.Length > 0 Then
                             If Not IsDBNull(rowsFoundForUnknownMapping(0).Item("MovementAmount")) Then
-                                actualCost = rowsFoundForUnknownMapping(0).Item("MovementAmount")
+                                movementAmount = rowsFoundForUnknownMapping(0).Item("MovementAmount")
                             Else
-                                actualCost = 0
+                                movementAmount = 0
                             End If
-                            tmpNumberText = Format(actualCost / unitRatio, displayFormat)
+                            tmpNumberText = Format(movementAmount / unitRatio, displayFormat)
                             If colStartMovementAmount <> -1 Then
                                 rowInsert.Item(dtStockcardColumn.Rows(colUnknownMapping).Item("ColumnName")) = tmpNumberText
-                                If actualCost <> 0 Then
-                                    dateMaterialTemp = rMaterialForEachDate.Item(dtStockcardColumn.Rows(colUnknownMapping).Item("ColumnName"))
-                                    rMaterialForEachDate.Item(dtStockcardColumn.Rows(colUnknownMapping).Item("ColumnName")) = dateMaterialTemp + actualCost
+                                If movementAmount <> 0 Then
+                                    columnTotal = rMaterialForEachDate.Item(dtStockcardColumn.Rows(colUnknownMapping).Item("ColumnName"))
+                                    rMaterialForEachDate.Item(dtStockcardColumn.Rows(colUnknownMapping).Item("ColumnName")) = columnTotal + movementAmount
                                 End If
                             End If
-                            amountLeft = amountLeft + actualCost
-                            movementAmount = movementAmount + actualCost
+                            amountLeft = amountLeft + movementAmount
+                            actualUseAmount = actualUseAmount + movementAmount
                         End If
                     End If
 
@@ -1100,30 +1099,30 @@ Public Class StockCardModule
                         rowsFound = dtSale.Select(tmpNumberText)
                         If rowsFound.Length > 0 Then
                             If Not IsDBNull(rowsFound(0).Item("MovementAmount")) Then
-                                actualCost = rowsFound(0).Item("MovementAmount")
+                                movementAmount = rowsFound(0).Item("MovementAmount")
                             Else
-                                actualCost = 0
+                                movementAmount = 0
                             End If
 
                             '======================================================================================
-                            tmpNumberText = Format(actualCost / unitRatio, displayFormat)
+                            tmpNumberText = Format(movementAmount / unitRatio, displayFormat)
                             If colStartMovementAmount <> -1 Then
                                 rowInsert.Item(tmpDRMovementsFound(j).Item("ColumnName")) = tmpNumberText
                             End If
                             '======================================================================================
-                            amountLeft = amountLeft + actualCost
-                            If actualCost <> 0 Then
-                                dateMaterialTemp = rMaterialForEachDate.Item(tmpDRMovementsFound(j).Item("ColumnName"))
-                                rMaterialForEachDate.Item(tmpDRMovementsFound(j).Item("ColumnName")) = dateMaterialTemp + actualCost
+                            amountLeft = amountLeft + movementAmount
+                            If movementAmount <> 0 Then
+                                columnTotal = rMaterialForEachDate.Item(tmpDRMovementsFound(j).Item("ColumnName"))
+                                rMaterialForEachDate.Item(tmpDRMovementsFound(j).Item("ColumnName")) = columnTotal + movementAmount
                             End If
                             If rowsFound(0).Item("ActualCost") > 0 Then
-                                movementAmount = movementAmount + actualCost
+                                actualUseAmount = actualUseAmount + movementAmount
                             End If
                         Else
-                            actualCost = 0
+                            movementAmount = 0
 
                             '======================================================================================
-                            tmpNumberText = Format(actualCost / unitRatio, displayFormat)
+                            tmpNumberText = Format(movementAmount / unitRatio, displayFormat)
                             rowInsert.Item(tmpDRMovementsFound(j).Item("ColumnName")) = tmpNumberText
                         End If
                     Next
@@ -1136,11 +1135,11 @@ Public Class StockCardModule
                     ' closing balance of the last date.
                     rMaterialForEachDate.Item(dtStockcardColumn.Rows(colSummaryAmount).Item("ColumnName")) = startBalanceAmount
                     If colActualUse <> -1 Then
-                        rowInsert.Item(dtStockcardColumn.Rows(colActualUse).Item("ColumnName")) = Format(movementAmount / unitRatio, displayFormat)
-                        dateMaterialTemp = rMaterialForEachDate.Item(dtStockcardColumn.Rows(colActualUse).Item("ColumnName"))
+                        rowInsert.Item(dtStockcardColumn.Rows(colActualUse).Item("ColumnName")) = Format(actualUseAmount / unitRatio, displayFormat)
+                        columnTotal = rMaterialForEachDate.Item(dtStockcardColumn.Rows(colActualUse).Item("ColumnName"))
                         ' Unlike ending and summary, actual use is summed across all days in the
                         ' totals row.
-                        rMaterialForEachDate.Item(dtStockcardColumn.Rows(colActualUse).Item("ColumnName")) = dateMaterialTemp + movementAmount
+                        rMaterialForEachDate.Item(dtStockcardColumn.Rows(colActualUse).Item("ColumnName")) = columnTotal + actualUseAmount
                     End If
 
                     If unitPosition = -1 Then
@@ -1163,8 +1162,8 @@ Public Class StockCardModule
                     ' formatted here, including cells that never moved from "0". Cells that are
                     ' not numeric are left as they are.
                     If IsNumeric(rMaterialForEachDate.Item(dtStockcardColumn.Rows(j).Item("ColumnName"))) Then
-                        actualUse = rMaterialForEachDate.Item(dtStockcardColumn.Rows(j).Item("ColumnName"))
-                        rMaterialForEachDate.Item(dtStockcardColumn.Rows(j).Item("ColumnName")) = Format(actualUse / unitRatio, displayFormat)
+                        columnTotal = rMaterialForEachDate.Item(dtStockcardColumn.Rows(j).Item("ColumnName"))
+                        rMaterialForEachDate.Item(dtStockcardColumn.Rows(j).Item("ColumnName")) = Format(columnTotal / unitRatio, displayFormat)
                     End If
                 Next
                 If unitPosition = -1 Then
@@ -1859,18 +1858,18 @@ Public Class StockCardModule
         ' This table is handed to ListMinimumStockMaterial and read afterwards for unit ratios. If
         ' it has no rows, every material keeps ratio 1.
         dtMaterialUnit = New DataTable
-        Dim dtMissingResult As DataTable = StockcardSQL.ListMinimumStockMaterial(dbUtil, docConn, _
+        Dim dtMinimumStockResult As DataTable = StockcardSQL.ListMinimumStockMaterial(dbUtil, docConn, _
                                                                isListMaterialFromMonthlyStock, _
                                                                inventoryID, 1, staffID, _
                                                                orderingType, orderGroup, _
                                                                orderDept, orderMaterial, startViewDate, _
                                                                enableDocumentGroupSetting, StockCardModule.ReturnLessThanMinimumStockType.LessThanMinimumStockAmount, dtMaterialUnit)
 
-        For i = 0 To dtMissingResult.Rows.Count - 1
+        For i = 0 To dtMinimumStockResult.Rows.Count - 1
             unitPosition = -1
             unitRatio = 1
             For j = 0 To dtMaterialUnit.Rows.Count - 1
-                If dtMaterialUnit.Rows(j).Item("MaterialID") = dtMissingResult.Rows(i).Item("MaterialID") Then
+                If dtMaterialUnit.Rows(j).Item("MaterialID") = dtMinimumStockResult.Rows(i).Item("MaterialID") Then
                     unitPosition = j
                     unitRatio = dtMaterialUnit.Rows(j).Item("UnitSmallRatio")
                     Exit For
@@ -1878,17 +1877,17 @@ Public Class StockCardModule
             Next
 
             rowInsert = dtReportResult.NewRow
-            rowInsert.Item("MaterialGroupID") = dtMissingResult.Rows(i).Item("MaterialGroupID")
-            rowInsert.Item("MaterialGroupCode") = dtMissingResult.Rows(i).Item("MaterialGroupCode")
-            rowInsert.Item("MaterialGroupName") = dtMissingResult.Rows(i).Item("MaterialGroupName")
-            rowInsert.Item("MaterialDeptID") = dtMissingResult.Rows(i).Item("MaterialDeptID")
-            rowInsert.Item("MaterialDeptCode") = dtMissingResult.Rows(i).Item("MaterialDeptCode")
-            rowInsert.Item("MaterialDeptName") = dtMissingResult.Rows(i).Item("MaterialDeptName")
-            rowInsert.Item("MaterialID") = dtMissingResult.Rows(i).Item("MaterialID")
-            rowInsert.Item("MaterialCode") = dtMissingResult.Rows(i).Item("MaterialCode")
-            rowInsert.Item("MaterialName") = dtMissingResult.Rows(i).Item("MaterialName")
-            rowInsert.Item("MinimumAmount") = Format(dtMissingResult.Rows(i).Item("MinimumStock") / unitRatio, "#,##0.##")
-            rowInsert.Item("CurrentAmount") = Format(dtMissingResult.Rows(i).Item("CurrentAmount") / unitRatio, "#,##0.##")
+            rowInsert.Item("MaterialGroupID") = dtMinimumStockResult.Rows(i).Item("MaterialGroupID")
+            rowInsert.Item("MaterialGroupCode") = dtMinimumStockResult.Rows(i).Item("MaterialGroupCode")
+            rowInsert.Item("MaterialGroupName") = dtMinimumStockResult.Rows(i).Item("MaterialGroupName")
+            rowInsert.Item("MaterialDeptID") = dtMinimumStockResult.Rows(i).Item("MaterialDeptID")
+            rowInsert.Item("MaterialDeptCode") = dtMinimumStockResult.Rows(i).Item("MaterialDeptCode")
+            rowInsert.Item("MaterialDeptName") = dtMinimumStockResult.Rows(i).Item("MaterialDeptName")
+            rowInsert.Item("MaterialID") = dtMinimumStockResult.Rows(i).Item("MaterialID")
+            rowInsert.Item("MaterialCode") = dtMinimumStockResult.Rows(i).Item("MaterialCode")
+            rowInsert.Item("MaterialName") = dtMinimumStockResult.Rows(i).Item("MaterialName")
+            rowInsert.Item("MinimumAmount") = Format(dtMinimumStockResult.Rows(i).Item("MinimumStock") / unitRatio, "#,##0.##")
+            rowInsert.Item("CurrentAmount") = Format(dtMinimumStockResult.Rows(i).Item("CurrentAmount") / unitRatio, "#,##0.##")
             If unitPosition = -1 Then
                 rowInsert.Item("UnitName") = ""
             Else
@@ -1933,7 +1932,7 @@ Public Class StockCardModule
         Dim minimumStock As Decimal
         Dim currentStock As Decimal
         Dim dtMaterialUnit As DataTable
-        Dim dtMissingResult As DataTable
+        Dim dtMinimumStockResult As DataTable
 
         Dim i As Integer
         Dim unitLargeRatio As Decimal
@@ -1947,15 +1946,15 @@ Public Class StockCardModule
 
         Try
             dtMaterialUnit = New DataTable
-            dtMissingResult = StockcardSQL.ListMinimumStockMaterial(dbUtil, docConn, _
+            dtMinimumStockResult = StockcardSQL.ListMinimumStockMaterial(dbUtil, docConn, _
                                                                    isListMaterialFromMonthlyStock, _
                                                                    inventoryID, 1, staffID, _
                                                                    orderingType, orderGroup, _
                                                                    orderDept, orderMaterial, viewDate, _
                                                                    False, lessThanAmountType, dtMaterialUnit)
 
-            For i = 0 To dtMissingResult.Rows.Count - 1
-                rowsFound = dtMaterialUnit.Select("MaterialID = " & dtMissingResult.Rows(i).Item("MaterialID"))
+            For i = 0 To dtMinimumStockResult.Rows.Count - 1
+                rowsFound = dtMaterialUnit.Select("MaterialID = " & dtMinimumStockResult.Rows(i).Item("MaterialID"))
                 If rowsFound.Length <> 0 Then
                     unitSmallRatio = rowsFound(0).Item("UnitSmallRatio")
                     unitLargeRatio = rowsFound(0).Item("UnitLargeRatio")
@@ -1974,22 +1973,22 @@ Public Class StockCardModule
                 ' Converts small-unit amounts into the large unit as amount × UnitLargeRatio ÷
                 ' UnitSmallRatio. Example: 30 with large ratio 1 and small ratio 12 gives 2.5.
                 ' Both the raw and the converted values go into the list item.
-                minimumStock = dtMissingResult.Rows(i).Item("MinimumStock") * unitLargeRatio / unitSmallRatio
-                currentStock = dtMissingResult.Rows(i).Item("CurrentAmount") * unitLargeRatio / unitSmallRatio
+                minimumStock = dtMinimumStockResult.Rows(i).Item("MinimumStock") * unitLargeRatio / unitSmallRatio
+                currentStock = dtMinimumStockResult.Rows(i).Item("CurrentAmount") * unitLargeRatio / unitSmallRatio
 
                 minimumStockList.Add(MaterialForDisplayMinimumStock_Data.NewMaterialDataForDisplayMinimumStock( _
-                                                                  dtMissingResult.Rows(i).Item("MaterialGroupID"), _
-                                                                  dtMissingResult.Rows(i).Item("MaterialGroupCode"), _
-                                                                  dtMissingResult.Rows(i).Item("MaterialGroupName"), _
-                                                                  dtMissingResult.Rows(i).Item("MaterialDeptID"), _
-                                                                  dtMissingResult.Rows(i).Item("MaterialDeptCode"), _
-                                                                  dtMissingResult.Rows(i).Item("MaterialDeptName"), _
-                                                                  dtMissingResult.Rows(i).Item("MaterialID"), _
-                                                                  dtMissingResult.Rows(i).Item("MaterialCode"), _
-                                                                  dtMissingResult.Rows(i).Item("MaterialName"), _
+                                                                  dtMinimumStockResult.Rows(i).Item("MaterialGroupID"), _
+                                                                  dtMinimumStockResult.Rows(i).Item("MaterialGroupCode"), _
+                                                                  dtMinimumStockResult.Rows(i).Item("MaterialGroupName"), _
+                                                                  dtMinimumStockResult.Rows(i).Item("MaterialDeptID"), _
+                                                                  dtMinimumStockResult.Rows(i).Item("MaterialDeptCode"), _
+                                                                  dtMinimumStockResult.Rows(i).Item("MaterialDeptName"), _
+                                                                  dtMinimumStockResult.Rows(i).Item("MaterialID"), _
+                                                                  dtMinimumStockResult.Rows(i).Item("MaterialCode"), _
+                                                                  dtMinimumStockResult.Rows(i).Item("MaterialName"), _
                                                                   unitLargeName, unitLargeRatio, unitSmallRatio, _
-                                                                  dtMissingResult.Rows(i).Item("MinimumStock"), _
-                                                                  dtMissingResult.Rows(i).Item("CurrentAmount"), _
+                                                                  dtMinimumStockResult.Rows(i).Item("MinimumStock"), _
+                                                                  dtMinimumStockResult.Rows(i).Item("CurrentAmount"), _
                                                                   minimumStock, currentStock))
             Next
         Catch ex As Exception
@@ -2137,7 +2136,7 @@ Public Class StockCardModule
         Dim dtStockCard As DataTable
         Dim i As Integer
         Dim amountLeft As Decimal
-        Dim actualUse As Decimal
+        Dim displayDocAmount As Decimal
         Dim unitRatio As Decimal
         Dim initAmount As Decimal
         Dim displayFormat As String
@@ -2155,7 +2154,7 @@ Public Class StockCardModule
         Dim movementDate As Date
         Dim dtMovement As DataTable
         Dim dtInitData As DataTable
-        Dim unitLargeName As String
+        Dim smallUnitName As String
         Dim largeUnitName As String
         Dim dtMaterialUnit As DataTable
         Dim dtUnitSmall As DataTable
@@ -2179,19 +2178,18 @@ Public Class StockCardModule
         If dtMovement.Rows.Count = 0 Then
             dtUnitSmall = StockcardSQL.GetMaterialUnitSmallDetail(dbUtil, docConn, materialID)
             If dtUnitSmall.Rows.Count <> 0 Then
-                unitLargeName = dtUnitSmall.Rows(0).Item("UnitSmallName")
+                smallUnitName = dtUnitSmall.Rows(0).Item("UnitSmallName")
             Else
-                unitLargeName = ""
+                smallUnitName = ""
             End If
         Else
-            ' unitLargeName receives the small unit's name here; largeUnitName below holds the
-            ' large unit's name used in the Display_ columns. With no movements, the name comes
-            ' from the small unit detail instead.
-            unitLargeName = dtMovement.Rows(0).Item("UnitSmallName")
+            ' largeUnitName below holds the large unit's name used in the Display_ columns. With no
+            ' movements, the small unit's name comes from the small unit detail instead.
+            smallUnitName = dtMovement.Rows(0).Item("UnitSmallName")
         End If
         If dtMaterialUnit.Rows.Count = 0 Then
             unitRatio = 1
-            largeUnitName = unitLargeName
+            largeUnitName = smallUnitName
         Else
             unitRatio = dtMaterialUnit.Rows(0).Item("UnitSmallRatio")
             ' A zero ratio is treated as 1, so the divisions below cannot fail.
@@ -2230,7 +2228,7 @@ Public Class StockCardModule
         displayMovementType = GlobalVariable.strText_EachMaterial_InitialAmount
         movementAmount = Format(initAmount, displayFormat)
         onHandAmount = Format(initAmount, displayFormat)
-        actualUse = initAmount / unitRatio
+        displayDocAmount = initAmount / unitRatio
         displayMovementAmount = Format(initAmount / unitRatio, displayFormat)
         displayCurrentAmount = Format(initAmount / unitRatio, displayFormat)
         ' The opening line uses the transfer stock type (the month's opening document).
@@ -2239,9 +2237,9 @@ Public Class StockCardModule
                                                           displayMovementType, _
                                                           movementAmount, _
                                                           onHandAmount, _
-                                                          unitLargeName, _
+                                                          smallUnitName, _
                                                           initAmount, DOCUMENTTYPE_TRANSFERSTOCK, 0, 0, 0, 0, Nothing, 0, LINETYPE_INITAMOUNT, _
-                                                          displayMovementAmount, displayCurrentAmount, largeUnitName, actualUse)
+                                                          displayMovementAmount, displayCurrentAmount, largeUnitName, displayDocAmount)
         ' amountLeft is the running balance in small units and starts from the opening amount.
         amountLeft = amountLeft + initAmount
 
@@ -2260,14 +2258,14 @@ Public Class StockCardModule
                         ' day's sale or void total, and they move amountLeft through the ByRef
                         ' argument. includeInOnHand is then False so the total row is not added a
                         ' second time.
-                        Call InsertSaleRecieptNoInStockcardViewEachMaterial(dtMovement.Rows(i).Item("DocumentTypeID"), dtMovement.Rows(i).Item("DocumentTypeGroupID"), dtSaleReceipt, movementDate, displayFormat, unitLargeName, largeUnitName, unitRatio, amountLeft, dtStockCard, dtMovement.Rows(i).Item("ShopID"))
+                        Call InsertSaleRecieptNoInStockcardViewEachMaterial(dtMovement.Rows(i).Item("DocumentTypeID"), dtMovement.Rows(i).Item("DocumentTypeGroupID"), dtSaleReceipt, movementDate, displayFormat, smallUnitName, largeUnitName, unitRatio, amountLeft, dtStockCard, dtMovement.Rows(i).Item("ShopID"))
                         includeInOnHand = False
                     End If
                 Case DOCUMENTTYPE_VOID 'VoidGroupID Void จาก dgStockMovementType
                     displayDocHeader = GlobalVariable.strText_EachMaterial_MovementFromVoid
                     displayMovementType = ""
                     If displayReceiptNoForSaleDocument = True Then
-                        Call InsertSaleRecieptNoInStockcardViewEachMaterial(dtMovement.Rows(i).Item("DocumentTypeID"), dtMovement.Rows(i).Item("DocumentTypeGroupID"), dtSaleReceipt, movementDate, displayFormat, unitLargeName, largeUnitName, unitRatio, amountLeft, dtStockCard, dtMovement.Rows(i).Item("ShopID"))
+                        Call InsertSaleRecieptNoInStockcardViewEachMaterial(dtMovement.Rows(i).Item("DocumentTypeID"), dtMovement.Rows(i).Item("DocumentTypeGroupID"), dtSaleReceipt, movementDate, displayFormat, smallUnitName, largeUnitName, unitRatio, amountLeft, dtStockCard, dtMovement.Rows(i).Item("ShopID"))
                         includeInOnHand = False
                     End If
                 Case Else
@@ -2286,25 +2284,25 @@ Public Class StockCardModule
             End Select
 
             If includeInOnHand = True Then
-                ' Balances are kept in small units; only the Display_ texts and actualUse are
+                ' Balances are kept in small units; only the Display_ texts and displayDocAmount are
                 ' divided by the ratio. Example: opening 100 with ratio 12, then -30, gives a
                 ' balance of 70 shown as "70" and, with two decimals, "5.83".
                 amountLeft = amountLeft + dtMovement.Rows(i).Item("StockAmount")
                 movementAmount = Format(dtMovement.Rows(i).Item("StockAmount"), displayFormat)
                 onHandAmount = Format(amountLeft, displayFormat)
-                actualUse = dtMovement.Rows(i).Item("StockAmount") / unitRatio
+                displayDocAmount = dtMovement.Rows(i).Item("StockAmount") / unitRatio
                 displayMovementAmount = Format(dtMovement.Rows(i).Item("StockAmount") / unitRatio, displayFormat)
                 displayCurrentAmount = Format(amountLeft / unitRatio, displayFormat)
                 Call InsertDataIntoStockCardEachMaterialDataTable(dtStockCard, _
                                                                  displayMovementType, _
                                                                  movementAmount, _
                                                                  onHandAmount, _
-                                                                 unitLargeName, _
+                                                                 smallUnitName, _
                                                                  dtMovement.Rows(i).Item("StockAmount"), _
                                                                  dtMovement.Rows(i).Item("DocumentTypeID"), displayDocHeader, _
                                                                  dtMovement.Rows(i).Item("DocumentID"), _
                                                                  dtMovement.Rows(i).Item("ShopID"), dtMovement.Rows(i).Item("DocumentTypeGroupID"), movementDate, 0, LINETYPE_MOVEMENTAMOUNT, _
-                                                                 displayMovementAmount, displayCurrentAmount, largeUnitName, actualUse)
+                                                                 displayMovementAmount, displayCurrentAmount, largeUnitName, displayDocAmount)
             End If
         Next
         Return dtStockCard
@@ -2335,7 +2333,7 @@ Public Class StockCardModule
         Dim displayCurrentAmount As String
         Dim displayMovementAmount As String
         Dim displayQuantityAmount As String
-        Dim actualUse As Decimal
+        Dim displayDocAmount As Decimal
         Dim displayDocHeader As String
         Dim selectCriteria As String
 
@@ -2379,9 +2377,9 @@ Public Class StockCardModule
 
             displayMovementAmount = Format(quantity, displayFormat)
             currentAmountText = Format(currentAmount, displayFormat)
-            ' actualUse is the quantity in the large unit and goes into Display_DocumentAmount.
+            ' displayDocAmount is the quantity in the large unit and goes into Display_DocumentAmount.
             ' Example: 3 small units with ratio 12 gives 0.25.
-            actualUse = quantity / materialUnitSmallRatio
+            displayDocAmount = quantity / materialUnitSmallRatio
             displayQuantityAmount = Format(quantity / materialUnitSmallRatio, displayFormat)
             displayCurrentAmount = Format(currentAmount / materialUnitSmallRatio, displayFormat)
 
@@ -2397,7 +2395,7 @@ Public Class StockCardModule
                                                                  rowsFound(i).Item("TransactionID"), _
                                                                  rowsFound(i).Item("ComputerID"), documentTypeGroupID, docDate, 1, LINETYPE_MOVEMENTAMOUNT, _
                                                                  displayQuantityAmount, displayCurrentAmount, _
-                                                                 materialDisplayUnitName, actualUse)
+                                                                 materialDisplayUnitName, displayDocAmount)
         Next
     End Sub
 
@@ -2409,10 +2407,10 @@ Public Class StockCardModule
     Public Shared Function MaterialAmountInProperUnit(ByVal dbUtil As CDBUtil, ByVal docConn As MySqlConnection, _
                                                       ByVal materialID As Integer, ByVal materialSmallAmount As Decimal) As String
         Dim dtResult As DataTable
-        Dim tmpNumberOfUnit As Decimal
+        Dim remainingAmount As Decimal
         Dim i As Integer
         Dim unitRatio As Decimal
-        Dim largeUnitName As String
+        Dim amountInUnitText As String
         Dim smallUnitName As String
         Dim numberOfUnit As Decimal
 
@@ -2433,11 +2431,11 @@ Public Class StockCardModule
         smallUnitName = dtResult.Rows(0).Item("UnitSmallName")
 
         If materialSmallAmount < 0 Then
-            tmpNumberOfUnit = materialSmallAmount * -1
+            remainingAmount = materialSmallAmount * -1
         Else
-            tmpNumberOfUnit = materialSmallAmount
+            remainingAmount = materialSmallAmount
         End If
-        largeUnitName = ""
+        amountInUnitText = ""
         For i = 0 To dtResult.Rows.Count - 1
             ' The ratio is the number of small units in this row's unit. Example: UnitSmallRatio
             ' 24 with UnitLargeRatio 1 gives 24.
@@ -2450,37 +2448,37 @@ Public Class StockCardModule
             If unitRatio <> 1 Then
                 ' Whole units are taken greedily and the remainder is passed on, so the result
                 ' depends on row order. Example: 40 with ratio 24 gives 1 unit with 16 left.
-                numberOfUnit = Fix(tmpNumberOfUnit / unitRatio)
-                tmpNumberOfUnit = tmpNumberOfUnit Mod unitRatio
+                numberOfUnit = Fix(remainingAmount / unitRatio)
+                remainingAmount = remainingAmount Mod unitRatio
                 If numberOfUnit > 0 Then
-                    largeUnitName = largeUnitName & Format(numberOfUnit, "#,##0.##") & " " & dtResult.Rows(i).Item("UnitLargeName") & " "
+                    amountInUnitText = amountInUnitText & Format(numberOfUnit, "#,##0.##") & " " & dtResult.Rows(i).Item("UnitLargeName") & " "
                 End If
             Else
                 ' A ratio of 1 takes the whole remainder, fractions included, and ends the split.
-                largeUnitName = largeUnitName & Format(tmpNumberOfUnit, "#,##0.##") & " " & dtResult.Rows(i).Item("UnitLargeName") & " "
-                tmpNumberOfUnit = 0
+                amountInUnitText = amountInUnitText & Format(remainingAmount, "#,##0.##") & " " & dtResult.Rows(i).Item("UnitLargeName") & " "
+                remainingAmount = 0
             End If
-            If tmpNumberOfUnit = 0 Then
+            If remainingAmount = 0 Then
                 If materialSmallAmount <= 0 Then
                     ' The split works on the absolute value, and the sign is applied once to the
                     ' whole text. Zero has already returned above, so in practice this applies
                     ' only to negatives.
-                    largeUnitName = "-" & largeUnitName
+                    amountInUnitText = "-" & amountInUnitText
                 End If
-                Return Trim(largeUnitName)
+                Return Trim(amountInUnitText)
             End If
         Next
         ' Whatever no unit row absorbed is written in the small unit. Example: after 1 Case, 16
         ' with ratio 6 gives 2 Pack with 4 left, so "4 Piece" is appended.
-        If tmpNumberOfUnit <> 0 Then
-            largeUnitName = largeUnitName & Format(tmpNumberOfUnit, "#,##0.##") & " " & smallUnitName
+        If remainingAmount <> 0 Then
+            amountInUnitText = amountInUnitText & Format(remainingAmount, "#,##0.##") & " " & smallUnitName
         End If
 
         If materialSmallAmount <= 0 Then
-            largeUnitName = "-" & largeUnitName
+            amountInUnitText = "-" & amountInUnitText
         End If
 
-        Return Trim(largeUnitName)
+        Return Trim(amountInUnitText)
     End Function
 
 #Region "Function For Stock Count Material"
@@ -2710,8 +2708,8 @@ Public Class StockCardModule
         Dim initAmount As Decimal
         Dim amountLeft As Decimal
         Dim unitRatio As Decimal
-        Dim actualCost As Decimal
-        Dim groupID As Integer
+        Dim movementAmount As Decimal
+        Dim groupIndex As Integer
         Dim materialID As Integer
         Dim unitPosition As Integer
         Dim viewStockType As Integer
@@ -2806,7 +2804,7 @@ Public Class StockCardModule
             '======================================================================================
 
             'Insert Movement Amount and Sale Amount
-            groupID = 0
+            groupIndex = 0
             ' Here amountLeft starts at the opening, so summary = opening + movements + sales.
             ' Example: 100 + 20 - 5 - 30 = 85.
             amountLeft = initAmount
@@ -2818,23 +2816,23 @@ Public Class StockCardModule
                 End If
 
                 If Not IsDBNull(dtMovement.Rows(j).Item("MovementAmount")) Then
-                    actualCost = dtMovement.Rows(j).Item("MovementAmount")
+                    movementAmount = dtMovement.Rows(j).Item("MovementAmount")
                 Else
-                    actualCost = 0
+                    movementAmount = 0
                 End If
 
                 '======================================================================================
                 If colStartMovementAmount <> -1 Then
                     ' Same positional rule as the display view: the k-th movement row goes into
                     ' the k-th column after the opening column.
-                    rowInsert.Item(dtStockcardColumn.Rows(colStartMovementAmount + groupID).Item("ColumnName")) = actualCost
+                    rowInsert.Item(dtStockcardColumn.Rows(colStartMovementAmount + groupIndex).Item("ColumnName")) = movementAmount
                 End If
                 '======================================================================================
-                amountLeft = amountLeft + actualCost
-                groupID = groupID + 1
+                amountLeft = amountLeft + movementAmount
+                groupIndex = groupIndex + 1
             Next
 
-            groupID = 0
+            groupIndex = 0
             For j = saleRow To dtSale.Rows.Count - 1
                 If dtSale.Rows(j).Item("MaterialOrdering") < dtInitData.Rows(i).Item("MaterialOrdering") Then Continue For
                 If dtSale.Rows(j).Item("MaterialID") <> dtInitData.Rows(i).Item("MaterialID") Then
@@ -2843,19 +2841,19 @@ Public Class StockCardModule
                 End If
 
                 If Not IsDBNull(dtSale.Rows(j).Item("MovementAmount")) Then
-                    actualCost = dtSale.Rows(j).Item("MovementAmount")
+                    movementAmount = dtSale.Rows(j).Item("MovementAmount")
                 Else
-                    actualCost = 0
+                    movementAmount = 0
                 End If
 
                 '======================================================================================
                 If colSaleAmount <> -1 Then
-                    rowInsert.Item(dtStockcardColumn.Rows(colSaleAmount + groupID).Item("ColumnName")) = actualCost
+                    rowInsert.Item(dtStockcardColumn.Rows(colSaleAmount + groupIndex).Item("ColumnName")) = movementAmount
                 End If
                 '======================================================================================
 
-                groupID = groupID + 1
-                amountLeft = amountLeft + actualCost
+                groupIndex = groupIndex + 1
+                amountLeft = amountLeft + movementAmount
             Next
 
             If colSummaryAmount <> -1 Then
@@ -2869,12 +2867,12 @@ Public Class StockCardModule
                 rowForUnknownMapping = dtMovement.Select(selectStatement)
                 If rowForUnknownMapping.Length > 0 Then
                     If Not IsDBNull(rowForUnknownMapping(0).Item("MovementAmount")) Then
-                        actualCost = rowForUnknownMapping(0).Item("MovementAmount")
+                        movementAmount = rowForUnknownMapping(0).Item("MovementAmount")
                     Else
-                        actualCost = 0
+                        movementAmount = 0
                     End If
                     ' The unknown-mapping amount is shown but not included in the summary.
-                    rowInsert.Item(dtStockcardColumn.Rows(colUnknownMapping).Item("ColumnName")) = actualCost
+                    rowInsert.Item(dtStockcardColumn.Rows(colUnknownMapping).Item("ColumnName")) = movementAmount
                 End If
             End If
 
@@ -3084,12 +3082,12 @@ Public Class StockCardModule
                                                         ByVal stockCountUnitLargeID As Integer, _
                                                         ByVal isConvertToAllUnit As Boolean) As DataTable
         Dim dtResult As DataTable
-        Dim tmpNumberOfUnit As Decimal
+        Dim remainingAmount As Decimal
         Dim i As Integer
         Dim unitRatio As Decimal
         Dim numberOfUnit As Decimal
         Dim numberSign As Integer
-        Dim proceeedConversion As Boolean
+        Dim proceedConversion As Boolean
 
         dtResult = StockcardSQL.GetAllMaterialUnitRaioForMaterial(dbUtil, docConn, materialID)
         dtResult.Columns.Add("AmountInUnit", Type.GetType("System.Decimal"))
@@ -3102,21 +3100,21 @@ Public Class StockCardModule
 
         If materialSmallAmount < 0 Then
             numberSign = -1
-            tmpNumberOfUnit = materialSmallAmount * -1
+            remainingAmount = materialSmallAmount * -1
         Else
             numberSign = 1
-            tmpNumberOfUnit = materialSmallAmount
+            remainingAmount = materialSmallAmount
         End If
-        proceeedConversion = False
+        proceedConversion = False
         If isConvertToAllUnit = False Then
             For i = 0 To dtResult.Rows.Count - 1
                 If stockCountUnitLargeID = dtResult.Rows(i).Item("UnitLargeID") Then
-                    proceeedConversion = True
+                    proceedConversion = True
                     Exit For
                 End If
             Next
             ' A stockCountUnitLargeID that matches no unit row falls back to the all-unit split.
-            If proceeedConversion = False Then
+            If proceedConversion = False Then
                 isConvertToAllUnit = True
             End If
         End If
@@ -3124,22 +3122,22 @@ Public Class StockCardModule
         For i = 0 To dtResult.Rows.Count - 1
             If isConvertToAllUnit = False Then
                 If stockCountUnitLargeID = dtResult.Rows(i).Item("UnitLargeID") Then
-                    proceeedConversion = True
+                    proceedConversion = True
                 Else
-                    proceeedConversion = False
+                    proceedConversion = False
                 End If
             Else
-                proceeedConversion = True
+                proceedConversion = True
             End If
-            If proceeedConversion = True Then
+            If proceedConversion = True Then
                 unitRatio = dtResult.Rows(i).Item("UnitSmallRatio") / dtResult.Rows(i).Item("UnitLargeRatio")
                 If unitRatio = 0 Then
                     unitRatio = 1
                 End If
                 If unitRatio <> 1 Then
                     If isConvertToAllUnit = True Then
-                        numberOfUnit = Fix(tmpNumberOfUnit / unitRatio)
-                        tmpNumberOfUnit = tmpNumberOfUnit Mod unitRatio
+                        numberOfUnit = Fix(remainingAmount / unitRatio)
+                        remainingAmount = remainingAmount Mod unitRatio
                         ' A unit that takes no whole amount keeps the 0 set above.
                         If numberOfUnit > 0 Then
                             dtResult.Rows(i).Item("AmountInUnit") = numberOfUnit * numberSign
@@ -3147,12 +3145,12 @@ Public Class StockCardModule
                     Else
                         ' Example: 40 small units placed in a unit of 24 gives 40 / 24 ≈ 1.67,
                         ' with the sign restored.
-                        dtResult.Rows(i).Item("AmountInUnit") = (tmpNumberOfUnit / unitRatio) * numberSign
-                        tmpNumberOfUnit = 0
+                        dtResult.Rows(i).Item("AmountInUnit") = (remainingAmount / unitRatio) * numberSign
+                        remainingAmount = 0
                     End If
                 Else
-                    dtResult.Rows(i).Item("AmountInUnit") = (tmpNumberOfUnit) * numberSign
-                    tmpNumberOfUnit = 0
+                    dtResult.Rows(i).Item("AmountInUnit") = (remainingAmount) * numberSign
+                    remainingAmount = 0
                 End If
             End If
         Next
@@ -3160,7 +3158,7 @@ Public Class StockCardModule
         ' Whatever the split could not place is added to the last row as a fraction of that row's
         ' unit. Example: with units of 24 and 6, 40 gives 1 and 2 with 4 left, so the last row
         ' becomes 2 + 4/6 ≈ 2.67.
-        If tmpNumberOfUnit <> 0 Then
+        If remainingAmount <> 0 Then
             i = dtResult.Rows.Count - 1
             unitRatio = dtResult.Rows(i).Item("UnitSmallRatio") / _
                                 dtResult.Rows(i).Item("UnitLargeRatio")
@@ -3168,9 +3166,9 @@ Public Class StockCardModule
                 unitRatio = 1
             End If
             If unitRatio <> 1 Then
-                dtResult.Rows(i).Item("AmountInUnit") = dtResult.Rows(i).Item("AmountInUnit") + ((tmpNumberOfUnit / unitRatio) * numberSign)
+                dtResult.Rows(i).Item("AmountInUnit") = dtResult.Rows(i).Item("AmountInUnit") + ((remainingAmount / unitRatio) * numberSign)
             Else
-                dtResult.Rows(i).Item("AmountInUnit") = dtResult.Rows(i).Item("AmountInUnit") + ((tmpNumberOfUnit) * numberSign)
+                dtResult.Rows(i).Item("AmountInUnit") = dtResult.Rows(i).Item("AmountInUnit") + ((remainingAmount) * numberSign)
             End If
         End If
 
