@@ -2414,7 +2414,7 @@ Public Class StockCardModule
         Dim smallUnitName As String
         Dim numberOfUnit As Decimal
 
-        dtResult = StockcardSQL.GetAllMaterialUnitRaioForMaterial(dbUtil, docConn, materialID)
+        dtResult = StockcardSQL.GetAllMaterialUnitRatioForMaterial(dbUtil, docConn, materialID)
         ' Zero amounts, and materials with no unit ratio rows, are written in the small unit only,
         ' e.g. "0 Piece".
         If dtResult.Rows.Count = 0 Or materialSmallAmount = 0 Then
@@ -3089,7 +3089,7 @@ Public Class StockCardModule
         Dim numberSign As Integer
         Dim proceedConversion As Boolean
 
-        dtResult = StockcardSQL.GetAllMaterialUnitRaioForMaterial(dbUtil, docConn, materialID)
+        dtResult = StockcardSQL.GetAllMaterialUnitRatioForMaterial(dbUtil, docConn, materialID)
         dtResult.Columns.Add("AmountInUnit", Type.GetType("System.Decimal"))
         If dtResult.Rows.Count = 0 Then
             Return dtResult

@@ -9,7 +9,7 @@ Class StockcardSQL
         Dim strOrderingGroup As String
         Dim strSql As String
         Select Case stockCardGroupingType
-            Case 0      'None
+            Case VIEWSTOCKTYPE_GROUPBYMATERIALGROUPINDB
                 Select Case orderGroup
                     Case 0
                         strOrderingGroup = " MaterialGroupCode, MaterialGroupID "
@@ -72,7 +72,7 @@ Class StockcardSQL
                 dbUtil.sqlExecute(strSql, objCnn)
                 strSql = "Insert INTO StockMaterialOrdering" & reportID & "(MaterialID) Select MaterialID From Materials Where Deleted = 0 Order by " & strOrderingGroup
                 dbUtil.sqlExecute(strSql, objCnn)
-            Case 1
+            Case VIEWSTOCKTYPE_GROUPBYMATERIALREPORTMATERIALGROUPING
                 'Group
                 'Drop Temp Table
                 strSql = "Drop Table If Exists StockMaterialGroupOrdering" & reportID & ";"
@@ -406,7 +406,7 @@ Class StockcardSQL
                 End Select
             End If
             Select Case stockCardGroupingType
-                Case 0      'None
+                Case VIEWSTOCKTYPE_GROUPBYMATERIALGROUPINDB
                     'Material
                     Select Case listMaterialBy
                         Case GlobalVariable.LISTMATERIAL_ALL
@@ -446,7 +446,7 @@ Class StockcardSQL
                                      " md.MaterialDeptID = smd.MaterialDeptID AND m.MaterialID = sm.MaterialID AND " & _
                                      " m.MaterialID = msm.MaterialID AND msm.ProductLevelID In (" & groupOfInvID & ") " & strGrouping & strJoinStockCountTypeID & strOrderingGroup
                     End Select
-                Case 1      'By Material Group
+                Case VIEWSTOCKTYPE_GROUPBYMATERIALREPORTMATERIALGROUPING
                     strOrderingGroup = " Order by mg.MaterialGroupOrdering, md.MaterialDeptOrdering, sm.MaterialOrdering "
                     Select Case listMaterialBy
                         Case GlobalVariable.LISTMATERIAL_ALL
@@ -534,10 +534,10 @@ Class StockcardSQL
                  "From DocumentTypeGroup "
         dbUtil.sqlExecute(strSql, objCnn)
 
-        If displayStockForm = 1 Then
+        If displayStockForm = STOCKCARDFORM_DOROFORM Then
             'Insert Sale stock column
             strSql = "Select Distinct dtg.DocumentTypeGroupID, dtg.ActualCost, dtg.Ordering From DocumentTypeGroup dtg, DocumentTypeGroupValue dtv " & _
-                      "Where dtv.DocumentTypeID IN (" & 1001 & ", " & 25 & ") AND " & _
+                      "Where dtv.DocumentTypeID IN (" & DOCUMENTTYPE_ROTRANSFERBAKERY_TELRALIX & ", " & DOCUMENTTYPE_ROTRANSFER & ") AND " & _
                       " dtg.DocumentTypeGroupID = dtv.DocumentTypeGroupID "
             vDT = dbUtil.List(strSql, objCnn)
             If vDT.Rows.Count <> 0 Then
@@ -553,7 +553,7 @@ Class StockcardSQL
         intListID = 1
         strSql = "Select Distinct m.MaterialID From StockcardSelectMaterial" & reportID & " m, MaterialDocumentTypeUnitSetting md Where m.MaterialID = md.MaterialID AND" & _
                  " md.SettingGroupID = " & intListID & " AND " & _
-                 " md.DocumentTypeID = " & 7 & " AND m.UnitSmallID = md.UnitSmallID "
+                 " md.DocumentTypeID = " & DOCUMENTTYPE_MONTHLYSTOCK & " AND m.UnitSmallID = md.UnitSmallID "
         vDT = dbUtil.List(strSql, objCnn)
         strStockMaterial = ""
         For intI = 0 To vDT.Rows.Count - 1
@@ -566,7 +566,7 @@ Class StockcardSQL
                      " UnitSmallRatio, UnitLargeRatio, UnitSmallID, UnitLargeID, IsDefault)  Select md.MaterialID, us.UnitSmallName, ul.UnitLargeName, ur.UnitSmallRatio, ur.UnitLargeRatio, " & _
                      " ur.UnitSmallID, ur.UnitLargeID, md.IsDefault From MaterialDocumentTypeUnitSetting md, UnitSmall us, UnitLarge ul, UnitRatio ur Where md.MaterialID IN (" & _
                       strStockMaterial & ") AND md.SettingGroupID = " & intListID & " AND " & _
-                     " md.DocumentTypeID = " & 7 & " AND ul.UnitLargeID = md.SelectUnitLargeID AND " & _
+                     " md.DocumentTypeID = " & DOCUMENTTYPE_MONTHLYSTOCK & " AND ul.UnitLargeID = md.SelectUnitLargeID AND " & _
                      " us.UnitSmallID = md.UnitSmallID AND ur.Deleted = 0 AND ur.UnitSmallID = us.UnitSmallID AND " & _
                      " ur.UnitLargeID = ul.UnitLargeID "
             dbUtil.sqlExecute(strSql, objCnn)
@@ -656,13 +656,13 @@ Class StockcardSQL
                              " DocumentTypeID, FromInvID, MovementInStock, DocumentDate) Select d.DocumentID, d.ShopID, IF (dtg.DocumentTypeGroupID IS NULL, -99, dtg.DocumentTypeGroupID), " & _
                              " d.DocumentTypeID, d.FromInvID, dt.MovementInStock, d.DocumentDate From StockcardDocument" & reportID & " d INNER JOIN DocumentType dt ON d.DocumentTypeID = dt.DocumentTypeID AND " & _
                              " d.ShopID = dt.ShopID AND dt.LangID = " & langID & " AND dt.ComputerID = 0 LEFT OUTER JOIN DocumentTypeGroupValue dtg ON dtg.DocumentTypeID = dt.DocumentTypeID Where dt.MovementInStock <> 0 AND" & _
-                             " dt.DocumentTypeID NOT IN (" & 10 & ") "
+                             " dt.DocumentTypeID NOT IN (" & DOCUMENTTYPE_TRANSFERSTOCK & ") "
                     dbUtil.sqlExecute(strSql, objCnn)
 
-                    If displayStockForm = 1 Then
+                    If displayStockForm = STOCKCARDFORM_DOROFORM Then
                         'Prepare to insert sale data
                         strSql = "Update StockcardSelectDocument" & reportID & " Set DocumentTypeGroupID = (DocumentTypeGroupID * -1)," & _
-                                 " DocumentTypeID = (DocumentTypeID * -1) Where DocumentTypeID IN (" & 1001 & ", " & 25 & ") AND " & _
+                                 " DocumentTypeID = (DocumentTypeID * -1) Where DocumentTypeID IN (" & DOCUMENTTYPE_ROTRANSFERBAKERY_TELRALIX & ", " & DOCUMENTTYPE_ROTRANSFER & ") AND " & _
                                  " FromInvID > 1 "
                         dbUtil.sqlExecute(strSql, objCnn)
                     End If
@@ -715,7 +715,7 @@ Class StockcardSQL
                              " LEFT OUTER JOIN DocumentTemplate dp ON d.FromTemplateID = dp.TemplateID AND d.FromTemplateShopID = dp.TemplateShopID " & _
                              "Where d.DocumentDate >= " & strCurrentDate & " AND d.DocumentDate < " & strStockBetweenDate & " AND " & _
                              " d.DocumentStatus = 2 AND dt.MovementInStock <> 0 AND" & _
-                             " d.DocumentTypeID NOT IN (" & 10 & ") " & strGroupOfINV
+                             " d.DocumentTypeID NOT IN (" & DOCUMENTTYPE_TRANSFERSTOCK & ") " & strGroupOfINV
                     dbUtil.sqlExecute(strSql, objCnn)
 
                     'Insert All Document
@@ -983,7 +983,7 @@ Class StockcardSQL
                      " LEFT OUTER JOIN DocumentTypeGroupValue dtg ON dtg.DocumentTypeID = d.DocumentTypeID " & _
                      " LEFT OUTER JOIN DocumentTemplate dp ON d.FromTemplateID = dp.TemplateID AND" & _
                      " d.FromTemplateShopID = dp.TemplateShopID" & _
-                     " Where d.DocumentTypeID NOT IN (" & 10 & ") AND   d.DocumentDate >= " & strStartDate & " AND" & _
+                     " Where d.DocumentTypeID NOT IN (" & DOCUMENTTYPE_TRANSFERSTOCK & ") AND   d.DocumentDate >= " & strStartDate & " AND" & _
                      " d.DocumentDate < " & strEndDate & " AND  d.ProductLevelID = " & groupOfInvID & " AND  m.MaterialID = " & materialID & _
                      " AND d.DocumentStatus = 2 AND dt.MovementInStock <> 0 Order by DocumentDate, ApproveDate, d.DocumentTypeID "
             Return dbUtil.List(strSql, objCnn)
@@ -1005,7 +1005,7 @@ Class StockcardSQL
                      " d.DocumentMonth, d.DocumentNumber, dp.TemplateCode, d.DocumentDate, d.ApproveDate, d.UpdateDate From Document d" & _
                      " LEFT OUTER JOIN DocumentTemplate dp ON d.FromTemplateID = dp.TemplateID AND" & _
                      " d.FromTemplateShopID = dp.TemplateShopID " & _
-                     "Where d.DocumentTypeID NOT IN (" & 10 & ") AND d.DocumentDate >= " & strStartDate & " AND " & _
+                     "Where d.DocumentTypeID NOT IN (" & DOCUMENTTYPE_TRANSFERSTOCK & ") AND d.DocumentDate >= " & strStartDate & " AND " & _
                      " d.DocumentDate < " & strEndDate & strGroupOfInv & _
                      " AND d.DocumentStatus = 2 "
             dbUtil.sqlExecute(strSql, objCnn)
@@ -1067,7 +1067,7 @@ Class StockcardSQL
         strSql = "Select md.MaterialID, us.UnitSmallName, ul.UnitLargeName, ur.UnitSmallRatio, ur.UnitLargeRatio, " & _
         " ur.UnitSmallID, ur.UnitLargeID, md.IsDefault From MaterialDocumentTypeUnitSetting md, UnitSmall us, UnitLarge ul, UnitRatio ur Where md.MaterialID = " & materialID & " AND" & _
                     " md.SettingGroupID = " & intListID & " AND " & _
-                    " md.DocumentTypeID = " & 7 & " AND ul.UnitLargeID = md.SelectUnitLargeID AND " & _
+                    " md.DocumentTypeID = " & DOCUMENTTYPE_MONTHLYSTOCK & " AND ul.UnitLargeID = md.SelectUnitLargeID AND " & _
                     " us.UnitSmallID = md.UnitSmallID AND ur.Deleted = 0 AND ur.UnitSmallID = us.UnitSmallID AND " & _
                     " ur.UnitLargeID = ul.UnitLargeID Order By md.MaterialID, md.IsDefault DESC, ur.UnitSmallRatio "
         vDT = dbUtil.List(strSql, objCnn)
@@ -1083,16 +1083,16 @@ Class StockcardSQL
     Private Shared Function RetrieveMaterialUnitForDisplayStock(ByVal dtMaterialUnit As DataTable) As DataTable
         'Keep only the first unit row of each material.
         Dim intI As Integer
-        Dim intDocTypeID As Integer
+        Dim intLastMaterialID As Integer
         For intI = 0 To dtMaterialUnit.Rows.Count - 1
             If intI >= dtMaterialUnit.Rows.Count Then
                 Exit For
             End If
-            If intDocTypeID = dtMaterialUnit.Rows(intI).Item("MaterialID") Then
+            If intLastMaterialID = dtMaterialUnit.Rows(intI).Item("MaterialID") Then
                 dtMaterialUnit.Rows.RemoveAt(intI)
                 intI = intI - 1
             Else
-                intDocTypeID = dtMaterialUnit.Rows(intI).Item("MaterialID")
+                intLastMaterialID = dtMaterialUnit.Rows(intI).Item("MaterialID")
             End If
         Next
         Return dtMaterialUnit
@@ -1118,7 +1118,7 @@ Class StockcardSQL
     Public Shared Function GetTransferDocumentTypeGroupIDForDoroForm(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection) As Integer
         Dim vDT As DataTable
         Dim strSql As String
-        strSql = "Select DocumentTypeGroupID From DocumentTypeGroupValue Where DocumentTypeID IN (" & 1001 & ", " & 25 & ")"
+        strSql = "Select DocumentTypeGroupID From DocumentTypeGroupValue Where DocumentTypeID IN (" & DOCUMENTTYPE_ROTRANSFERBAKERY_TELRALIX & ", " & DOCUMENTTYPE_ROTRANSFER & ")"
         vDT = dbUtil.List(strSql, objCnn)
         If vDT.Rows.Count = 0 Then
             Return 0
@@ -1139,7 +1139,7 @@ Class StockcardSQL
         Dim strSql, strWhere As String
         Dim vDT As DataTable
         Dim intI As Integer
-        strWhere = CStr(10) & ", " & 55 & ", " & 56
+        strWhere = DOCUMENTTYPE_TRANSFERSTOCK & ", " & DOCUMENTTYPE_PREPAREDOCUMENT & ", " & DOCUMENTTYPE_ROANDCREATEPO
         strSql = "Select Distinct dt.DocumentTypeID From DocumentType dt LEFT OUTER JOIN DocumentTypeGroupValue dv ON dt.DocumentTypeID = dv.DocumentTypeID " & _
                  "Where dt.ShopID = 1 AND dt.LangID = 1 AND dt.Deleted = 0 AND dt.DocumentTypeID NOT IN (" & strWhere & ") AND " & _
                  " dt.MovementInStock <> 0 AND dv.DocumentTypeID IS NULL " & _
@@ -1191,20 +1191,20 @@ Class StockcardSQL
         strOrderingGroup = ""
         strStockBeforeThisDate = FormatDateForMySQL(viewAtDate)
 
-        strSql = "Select Max(DocumentDate) as MaxTransferDate From Document Where DocumentTypeID = " & 10 & " AND ProductLevelID = " & invID & " AND" & _
+        strSql = "Select Max(DocumentDate) as MaxTransferDate From Document Where DocumentTypeID = " & DOCUMENTTYPE_TRANSFERSTOCK & " AND ProductLevelID = " & invID & " AND" & _
                  " DocumentDate <= " & strStockBeforeThisDate & " AND DocumentStatus = 2 "
         vDT = dbUtil.List(strSql, objCnn)
         If vDT.Rows.Count = 0 Then
-            dtmMaxTransfer = #12:00:00 AM#
+            dtmMaxTransfer = Date.MinValue
         Else
             If IsDBNull(vDT.Rows(0).Item("MaxTransferDate")) = True Then
-                dtmMaxTransfer = #12:00:00 AM#
+                dtmMaxTransfer = Date.MinValue
             Else
                 dtmMaxTransfer = vDT.Rows(0).Item("MaxTransferDate")
             End If
         End If
 
-        If dtmMaxTransfer = #12:00:00 AM# Then
+        If dtmMaxTransfer = Date.MinValue Then
             strDaily = FormatDateForMySQL(dtmMaxTransfer)
         Else
             strDaily = FormatDateForMySQL(viewAtDate.AddDays(1 - viewAtDate.Day))
@@ -1317,7 +1317,7 @@ Class StockcardSQL
                      " UnitSmallRatio, UnitLargeRatio, IsDefault)  Select md.MaterialID, us.UnitSmallName, ul.UnitLargeName, ur.UnitSmallRatio, ur.UnitLargeRatio, " & _
                      " md.IsDefault From MaterialDocumentTypeUnitSetting md, UnitSmall us, UnitLarge ul, UnitRatio ur Where md.MaterialID IN (" & _
                       strTmp & ") AND md.SettingGroupID = " & intDocTypeSetting & " AND " & _
-                     " md.DocumentTypeID = " & 7 & " AND ul.UnitLargeID = md.SelectUnitLargeID AND " & _
+                     " md.DocumentTypeID = " & DOCUMENTTYPE_MONTHLYSTOCK & " AND ul.UnitLargeID = md.SelectUnitLargeID AND " & _
                      " us.UnitSmallID = md.UnitSmallID AND ur.Deleted = 0 AND ur.UnitSmallID = us.UnitSmallID AND " & _
                      " ur.UnitLargeID = ul.UnitLargeID "
             dbUtil.sqlExecute(strSql, objCnn)
@@ -1337,7 +1337,7 @@ Class StockcardSQL
         dtMaterialUnit = dbUtil.List(strSql, objCnn)
 
         If POSDBSQLFront.POSUtilSQL.IsTableExist(dbUtil, objCnn, "MaterialMinimumStockGroup") = True Then
-            strSql = "Select mgi.MinimumStockGroupID From MaterialMinimumStockGroup mg, MaterialMinimumStockGroupLinkInventory mgi Where mg.MinimumStockGroupID = mgi.MinimumStockGroupID AND mgi.InventoryID = " & CStr(invID) & " AND mg.Deleted = 0 Order By mgi.MinimumStockGroupID "
+            strSql = "Select mgi.MinimumStockGroupID From MaterialMinimumStockGroup mg, MaterialMinimumStockGroupLinkInventory mgi Where mg.MinimumStockGroupID = mgi.MinimumStockGroupID AND mgi.InventoryID = " & invID & " AND mg.Deleted = 0 Order By mgi.MinimumStockGroupID "
             vDT = dbUtil.List(strSql, objCnn)
             If vDT.Rows.Count = 0 Then
                 intMinimumStockGroupID = -1
@@ -1553,7 +1553,7 @@ Class StockcardSQL
 
         Return dbUtil.List(strSql, objCnn)
     End Function
-    Public Shared Function GetAllMaterialUnitRaioForMaterial(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal materialID As Integer) As DataTable
+    Public Shared Function GetAllMaterialUnitRatioForMaterial(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal materialID As Integer) As DataTable
         Dim strSql As String
 
         strSql = " Select m.MaterialID, m.MaterialCode, m.MaterialName, ul.UnitLargeID, ur.UnitSmallID, ul.UnitLargeName, " & _
@@ -1663,7 +1663,7 @@ Class StockcardSQL
                     ByVal isWriteLog As Boolean, ByVal logFileName As String) As Integer
         Dim dtmLastCalculate, dtmCalculateStartDate, dtmCalculateEndDate, dtmLoopCalculate, dtmUpdateDate, dtmSearchEndDate As Date
         Dim bolExist As Boolean
-        Dim strSql, log, strUpdateSumUpDate() As String
+        Dim strSql, log, strInvID() As String
         Dim vDT As DataTable
         Dim intI, intJ, intCheckGroup, intNoDayForCalculateSummaryData As Integer
         Dim vDTRow() As DataRow
@@ -1920,7 +1920,7 @@ Class StockcardSQL
                         dtmSearchEndDate = dtmCalculateStartDate.AddMonths(1).AddDays(-1)
                 End Select
 
-                strSql = "Select d.*, 0 as AlreadyProcess From Document d Where DocumentTypeID = " & 30 & " AND " & _
+                strSql = "Select d.*, 0 as AlreadyProcess From Document d Where DocumentTypeID = " & DOCUMENTTYPE_WEEKLYSTOCK & " AND " & _
                                                      "DocumentStatus = 2 AND " & _
                                                      " DocumentDate >= " & FormatDateForMySQL(dtmUpdateDate) & " AND " & _
                                                      "DocumentDate < " & FormatDateForMySQL(dtmSearchEndDate) & " "
@@ -1930,27 +1930,27 @@ Class StockcardSQL
                 strSql = strSql & "Order By ProductLevelID, DocumentDate "
                 vDT = dbUtil.List(strSql, objCnn)
 
-                Dim sellArr() As String
-                sellArr = New String() {}
+                Dim shopArr() As String
+                shopArr = New String() {}
                 If groupOfInvID <> "" Then
-                    strUpdateSumUpDate = Split(groupOfInvID, ",")
-                    For intI = 0 To strUpdateSumUpDate.Length - 1
+                    strInvID = Split(groupOfInvID, ",")
+                    For intI = 0 To strInvID.Length - 1
                         bolExist = False
-                        For intJ = 0 To sellArr.Length - 1
-                            If sellArr(intJ) = Trim(strUpdateSumUpDate(intI)) Then
-                                'this sells is already chosen
+                        For intJ = 0 To shopArr.Length - 1
+                            If shopArr(intJ) = Trim(strInvID(intI)) Then
+                                'this shop is already chosen
                                 bolExist = True
                                 Exit For
                             End If
                         Next
                         If bolExist = False Then
-                            ReDim Preserve sellArr(UBound(sellArr) + 1)
-                            sellArr(UBound(sellArr)) = Trim(strUpdateSumUpDate(intI))
+                            ReDim Preserve shopArr(UBound(shopArr) + 1)
+                            shopArr(UBound(shopArr)) = Trim(strInvID(intI))
                         End If
                     Next
                 End If
 
-                If sellArr.Length = 0 Then
+                If shopArr.Length = 0 Then
                     For intI = 0 To vDT.Rows.Count - 1
                         If vDT.Rows(intI).Item("AlreadyProcess") = 0 Then
                             vDTRow = vDT.Select("ProductLevelID = " & vDT.Rows(intI).Item("ProductLevelID") & " AND AlreadyProcess = 0 ")
@@ -1972,8 +1972,8 @@ Class StockcardSQL
                         End If
                     Next
                 Else
-                    For intI = 0 To sellArr.Length - 1
-                        vDTRow = vDT.Select("ProductLevelID = " & Trim(sellArr(intI)) & " AND AlreadyProcess = 0 ")
+                    For intI = 0 To shopArr.Length - 1
+                        vDTRow = vDT.Select("ProductLevelID = " & Trim(shopArr(intI)) & " AND AlreadyProcess = 0 ")
                         If vDTRow.Length > 0 Then
                             strSql = "Insert INTO GH_CompareWeeklyCount_WeeklyStockCount(ProductLevelID, " & _
                             "StockCountWeekDate, ForStockCardStartDate, ForStockCardEndDate, DocumentID, ShopID, DocumentDate) " & _
@@ -1992,7 +1992,7 @@ Class StockcardSQL
                             'Insert only stock date without document information
                             strSql = "Insert INTO GH_CompareWeeklyCount_WeeklyStockCount(ProductLevelID, " & _
                             "StockCountWeekDate, ForStockCardStartDate, ForStockCardEndDate, DocumentID, ShopID, DocumentDate) " & _
-                            "VALUES(" & Trim(sellArr(intI)) & ", " & _
+                            "VALUES(" & Trim(shopArr(intI)) & ", " & _
                             FormatDateForMySQL(dtmUpdateDate) & ", " & _
                             FormatDateForMySQL(dtmCalculateStartDate) & ", " & _
                             FormatDateForMySQL(dtmCalculateEndDate) & ", 0, 0, " & _
@@ -2083,7 +2083,7 @@ Class StockcardSQL
 
         dbUtil.sqlExecute(strSql, objCnn)
 
-        If stockCounDocTypeID = 30 Then
+        If stockCounDocTypeID = DOCUMENTTYPE_WEEKLYSTOCK Then
             strStockCountTableName = "WeeklyStockMaterial"
         Else
             strStockCountTableName = "DailyStockMaterial"
@@ -2096,8 +2096,8 @@ Class StockcardSQL
 
 
         'Create Summary Movement Temp Table for group of shop
-        CreateStockcardSummaryTempTable(dbUtil, objCnn, 0, _
-                                           0, GlobalVariable.LISTMATERIAL_ALL, stockCounDocTypeID, _
+        CreateStockcardSummaryTempTable(dbUtil, objCnn, VIEWSTOCKTYPE_GROUPBYMATERIALGROUPINDB, _
+                                           STOCKCARDFORM_DEFAULT, GlobalVariable.LISTMATERIAL_ALL, stockCounDocTypeID, _
                                            ViewStockCardType.Summary, _
                                            groupOfInvID, dateFrom, _
                                            dateTo, -1, -1, "", 0, 0, _
@@ -2141,7 +2141,7 @@ Class StockcardSQL
                  "d.StockEndDate " & _
                  " INNER JOIN StockcardSelectMaterial" & reportID & " m ON dd.MaterialID = m.MaterialID " & _
                  " LEFT OUTER JOIN DocumentTypeGroupValue dtg ON dtg.DocumentTypeID = dd.DocumentTypeID " & _
-                 "Where dd.DocumentTypeID NOT IN (" & 10 & ") " & _
+                 "Where dd.DocumentTypeID NOT IN (" & DOCUMENTTYPE_TRANSFERSTOCK & ") " & _
                  "Group by d.ProductLevelID, d.StockCountWeekDate, dd.MaterialID, dtg.DocumentTypeGroupID "
         dbUtil.sqlExecute(strSql, objCnn)
         Return 0
