@@ -3,7 +3,6 @@ Imports System.Globalization
 Module UtilModule
 
     Friend Function WriteLogTextFile(ByVal logHeader As String, ByVal logDetail As String, ByVal extFileName As String) As Boolean
-        Dim pathSeparator As String = CStr(System.IO.Path.DirectorySeparatorChar)
         Dim c As CultureInfo = CultureInfo.InvariantCulture
         Dim logPath As String = Application.StartupPath & System.IO.Path.DirectorySeparatorChar & "Log"
 
@@ -23,7 +22,7 @@ Module UtilModule
 
         Try
             Dim objFileStream As New System.IO.FileStream(filePath, System.IO.FileMode.Append, System.IO.FileAccess.Write, System.IO.FileShare.Write)
-            Dim objStreamWriter As New System.IO.StreamWriter(CType(objFileStream, System.IO.Stream))
+            Dim objStreamWriter As New System.IO.StreamWriter(objFileStream)
             If Trim(logHeader) <> "" Then
                 objStreamWriter.WriteLine(Format(Now, "dd-MM-yyyy HH:mm:ss.fff") & " : " & logHeader)
             End If
@@ -46,54 +45,54 @@ Module UtilModule
         If materialAmount = 0 Then
             Return Format(materialAmount, "#,##0.##") & " " & unitSmallName
         End If
-        Dim amt As Decimal
+        Dim remainingAmount As Decimal
         ' The breakdown works on the absolute value, and the sign is put back in front of the
         ' whole string.
         If materialAmount < 0 Then
-            amt = materialAmount * (-1)
+            remainingAmount = materialAmount * (-1)
         Else
-            amt = materialAmount
+            remainingAmount = materialAmount
         End If
-        Dim u As Decimal
-        Dim curBalance As Decimal
-        Dim str As String = ""
+        Dim unitRatio As Decimal
+        Dim numberOfUnit As Decimal
+        Dim amountText As String = ""
 
         ' Rows from startIndex must be this material's consecutive units, largest first; the loop
         ' stops at the first row of another material.
         For i As Integer = startIndex To dtDetail.Rows.Count - 1
             If dtDetail.Rows(i)("MaterialID") <> materialID Then Exit For '--------- CEK SETIAP MATERIAL
 
-            ' u is small units per large unit. For example, with ratios 12 and 1 and amt 30, this
-            ' row shows "2" and 6 carries to the next row. A large ratio of 0 is written back as
-            ' 1, as MaterialAmountToSmallAmount does.
+            ' unitRatio is small units per large unit. For example, with ratios 12 and 1 and
+            ' remainingAmount 30, this row shows "2" and 6 carries to the next row. A large ratio
+            ' of 0 is written back as 1, as MaterialAmountToSmallAmount does.
             If dtDetail.Rows(i)("UnitLargeRatio") = 0 Then dtDetail.Rows(i)("UnitLargeRatio") = 1
-            u = dtDetail.Rows(i)("UnitSmallRatio") / dtDetail.Rows(i)("UnitLargeRatio")
+            unitRatio = dtDetail.Rows(i)("UnitSmallRatio") / dtDetail.Rows(i)("UnitLargeRatio")
             ' A zero ratio is treated as 1 so the division below cannot fail.
-            If u = 0 Then
-                u = 1
+            If unitRatio = 0 Then
+                unitRatio = 1
             End If
-            If u <> 1 Then
-                curBalance = Math.Floor(amt / u)
-                amt = amt Mod u
-                If curBalance > 0 Then
-                    str &= Format(curBalance, "#,##0") & " " & dtDetail.Rows(i)("UnitLargeName") & " "
+            If unitRatio <> 1 Then
+                numberOfUnit = Math.Floor(remainingAmount / unitRatio)
+                remainingAmount = remainingAmount Mod unitRatio
+                If numberOfUnit > 0 Then
+                    amountText &= Format(numberOfUnit, "#,##0") & " " & dtDetail.Rows(i)("UnitLargeName") & " "
                 End If
             Else
                 ' A ratio of 1 takes the whole remainder, so later rows are never reached.
-                str &= Format(amt, displayNumberFormat) & " " & dtDetail.Rows(i)("UnitLargeName") & " "
-                amt = 0
+                amountText &= Format(remainingAmount, displayNumberFormat) & " " & dtDetail.Rows(i)("UnitLargeName") & " "
+                remainingAmount = 0
             End If
-            If amt = 0 Then
-                If materialAmount < 0 Then str = "-" & str
-                Return Trim(str)
+            If remainingAmount = 0 Then
+                If materialAmount < 0 Then amountText = "-" & amountText
+                Return Trim(amountText)
             End If
         Next
         ' Anything left after the last matching row is shown in the small unit.
-        If amt <> 0 Then
-            str &= Format(amt, displayNumberFormat) & " " & unitSmallName
+        If remainingAmount <> 0 Then
+            amountText &= Format(remainingAmount, displayNumberFormat) & " " & unitSmallName
         End If
-        If materialAmount < 0 Then str = "-" & str
-        Return Trim(str)
+        If materialAmount < 0 Then amountText = "-" & amountText
+        Return Trim(amountText)
     End Function
 
     Friend Function MaterialAmountToSmallAmount(ByVal dtDetail As DataTable, ByVal materialID As Integer, ByVal materialAmount As Decimal, ByVal unitLargeID As Integer) As Decimal
