@@ -1,6 +1,6 @@
 Imports System.IO
 
-' Jobs 16 and 17: the pre-calculated sums and the stock card against the weekly counts.
+' The pre-calculated sums and the stock card against the weekly counts.
 <Collection("db")>
 Public Class CompareStockTests
     Private ReadOnly db As DatabaseFixture

@@ -1,4 +1,4 @@
-' Jobs 3, 4, 5 and 8: the per-day card, missing units, the in/out ledger and one material's card.
+' The per-day card, missing units, the in/out ledger and one material's card.
 <Collection("db")>
 Public Class StockCardDetailTests
     Private ReadOnly db As DatabaseFixture

@@ -1,4 +1,4 @@
-' Jobs 1 and 2: the stock-card column layout and the summary stock card.
+' The stock-card column layout and the summary stock card.
 <Collection("db")>
 Public Class StockCardLayoutTests
     Private ReadOnly db As DatabaseFixture

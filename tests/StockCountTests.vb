@@ -1,4 +1,4 @@
-' Jobs 10, 11 and 13: the stock-count layout, the count sheets and the comparison with a count document.
+' The stock-count layout, the count sheets and the comparison with a count document.
 <Collection("db")>
 Public Class StockCountTests
     Private ReadOnly db As DatabaseFixture

@@ -1,4 +1,4 @@
-' Jobs 6, 7, 9, 12, 14 and 15: minimum stock, amounts in units, and products using a material.
+' Minimum stock, amounts in units, and products using a material.
 <Collection("db")>
 Public Class UnitAndMinimumStockTests
     Private ReadOnly db As DatabaseFixture
