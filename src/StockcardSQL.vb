@@ -309,7 +309,7 @@ Class StockcardSQL
                 ByVal selectMaterialFromTableName As String, _
                 ByVal skipCalculateStockInitAndAmount As Boolean) As Integer
         Dim vDT As DataTable
-        Dim intI, intListID As Integer
+        Dim intI, intSettingGroupID As Integer
         Dim strSql, strGroupSql, strInsert, strStockMaterial As String
         Dim strOrderingGroup, strJoinStockCountTypeID, strTableName, strMaterialInDoc, strMaterialCode() As String
         Dim strCurrentDate, strStockBetweenDate, strGroupOfINV, strGrouping, strHaving As String
@@ -550,9 +550,9 @@ Class StockcardSQL
         strSql = "Insert INTO StockcardDocumentTypeGroup" & reportID & "(DocumentTypeGroupID, ActualCost, Ordering) VALUES(-99, 1, 1000); "
         dbUtil.sqlExecute(strSql, objCnn)
 
-        intListID = 1
+        intSettingGroupID = 1
         strSql = "Select Distinct m.MaterialID From StockcardSelectMaterial" & reportID & " m, MaterialDocumentTypeUnitSetting md Where m.MaterialID = md.MaterialID AND" & _
-                 " md.SettingGroupID = " & intListID & " AND " & _
+                 " md.SettingGroupID = " & intSettingGroupID & " AND " & _
                  " md.DocumentTypeID = " & DOCUMENTTYPE_MONTHLYSTOCK & " AND m.UnitSmallID = md.UnitSmallID "
         vDT = dbUtil.List(strSql, objCnn)
         strStockMaterial = ""
@@ -565,7 +565,7 @@ Class StockcardSQL
             strSql = "Insert INTO StockSelectMaterialUnit" & reportID & "(MaterialID, UnitSmallName, UnitLargeName, " & _
                      " UnitSmallRatio, UnitLargeRatio, UnitSmallID, UnitLargeID, IsDefault)  Select md.MaterialID, us.UnitSmallName, ul.UnitLargeName, ur.UnitSmallRatio, ur.UnitLargeRatio, " & _
                      " ur.UnitSmallID, ur.UnitLargeID, md.IsDefault From MaterialDocumentTypeUnitSetting md, UnitSmall us, UnitLarge ul, UnitRatio ur Where md.MaterialID IN (" & _
-                      strStockMaterial & ") AND md.SettingGroupID = " & intListID & " AND " & _
+                      strStockMaterial & ") AND md.SettingGroupID = " & intSettingGroupID & " AND " & _
                      " md.DocumentTypeID = " & DOCUMENTTYPE_MONTHLYSTOCK & " AND ul.UnitLargeID = md.SelectUnitLargeID AND " & _
                      " us.UnitSmallID = md.UnitSmallID AND ur.Deleted = 0 AND ur.UnitSmallID = us.UnitSmallID AND " & _
                      " ur.UnitLargeID = ul.UnitLargeID "
@@ -1063,10 +1063,10 @@ Class StockcardSQL
     Public Shared Function GetMaterialUnitForStockCard(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal materialID As Integer) As DataTable
         Dim vDT As DataTable
         Dim strSql As String
-        Dim intListID As Integer = 1
+        Dim intSettingGroupID As Integer = 1
         strSql = "Select md.MaterialID, us.UnitSmallName, ul.UnitLargeName, ur.UnitSmallRatio, ur.UnitLargeRatio, " & _
         " ur.UnitSmallID, ur.UnitLargeID, md.IsDefault From MaterialDocumentTypeUnitSetting md, UnitSmall us, UnitLarge ul, UnitRatio ur Where md.MaterialID = " & materialID & " AND" & _
-                    " md.SettingGroupID = " & intListID & " AND " & _
+                    " md.SettingGroupID = " & intSettingGroupID & " AND " & _
                     " md.DocumentTypeID = " & DOCUMENTTYPE_MONTHLYSTOCK & " AND ul.UnitLargeID = md.SelectUnitLargeID AND " & _
                     " us.UnitSmallID = md.UnitSmallID AND ur.Deleted = 0 AND ur.UnitSmallID = us.UnitSmallID AND " & _
                     " ur.UnitLargeID = ul.UnitLargeID Order By md.MaterialID, md.IsDefault DESC, ur.UnitSmallRatio "
@@ -1185,8 +1185,8 @@ Class StockcardSQL
         Dim strSql, strOrderingGroup As String
         Dim vDT, vDTStockCount As DataTable
         Dim dtmMaxTransfer As Date
-        Dim intI, intDocTypeSetting, intMinimumStockGroupID As Integer
-        Dim strStockBeforeThisDate, strTmp, strHaving, strDaily As String
+        Dim intI, intSettingGroupID, intMinimumStockGroupID As Integer
+        Dim strStockBeforeThisDate, strStockMaterial, strHaving, strDaily As String
 
         strOrderingGroup = ""
         strStockBeforeThisDate = FormatDateForMySQL(viewAtDate)
@@ -1297,38 +1297,38 @@ Class StockcardSQL
         dbUtil.sqlExecute(strSql, objCnn)
 
         If EnableDocGroupSetting = True Then
-            intDocTypeSetting = GetMaterialUnitSettingGroup(dbUtil, objCnn, invID)
+            intSettingGroupID = GetMaterialUnitSettingGroup(dbUtil, objCnn, invID)
         Else
-            intDocTypeSetting = 1
+            intSettingGroupID = 1
         End If
 
-        strSql = "Select Distinct m.MaterialID From StockcardForMinimum" & staffID & " m, MaterialDocumentTypeUnitSetting md Where m.MaterialID = md.MaterialID AND md.SettingGroupID = " & intDocTypeSetting & " AND " & _
+        strSql = "Select Distinct m.MaterialID From StockcardForMinimum" & staffID & " m, MaterialDocumentTypeUnitSetting md Where m.MaterialID = md.MaterialID AND md.SettingGroupID = " & intSettingGroupID & " AND " & _
                  " md.DocumentTypeID = " & 7
         vDT = dbUtil.List(strSql, objCnn)
-        strTmp = ""
+        strStockMaterial = ""
         For intI = 0 To vDT.Rows.Count - 1
-            strTmp = strTmp & vDT.Rows(intI).Item("MaterialID") & ", "
+            strStockMaterial = strStockMaterial & vDT.Rows(intI).Item("MaterialID") & ", "
         Next
 
-        If strTmp <> "" Then
-            strTmp = Mid(strTmp, 1, Len(strTmp) - 2)
+        If strStockMaterial <> "" Then
+            strStockMaterial = Mid(strStockMaterial, 1, Len(strStockMaterial) - 2)
 
             strSql = "Insert INTO MinimumSelectMaterialUnit" & staffID & "(MaterialID, UnitSmallName, UnitLargeName, " & _
                      " UnitSmallRatio, UnitLargeRatio, IsDefault)  Select md.MaterialID, us.UnitSmallName, ul.UnitLargeName, ur.UnitSmallRatio, ur.UnitLargeRatio, " & _
                      " md.IsDefault From MaterialDocumentTypeUnitSetting md, UnitSmall us, UnitLarge ul, UnitRatio ur Where md.MaterialID IN (" & _
-                      strTmp & ") AND md.SettingGroupID = " & intDocTypeSetting & " AND " & _
+                      strStockMaterial & ") AND md.SettingGroupID = " & intSettingGroupID & " AND " & _
                      " md.DocumentTypeID = " & DOCUMENTTYPE_MONTHLYSTOCK & " AND ul.UnitLargeID = md.SelectUnitLargeID AND " & _
                      " us.UnitSmallID = md.UnitSmallID AND ur.Deleted = 0 AND ur.UnitSmallID = us.UnitSmallID AND " & _
                      " ur.UnitLargeID = ul.UnitLargeID "
             dbUtil.sqlExecute(strSql, objCnn)
         Else
-            strTmp = "-1"
+            strStockMaterial = "-1"
         End If
 
         strSql = "Insert INTO MinimumSelectMaterialUnit" & staffID & "(MaterialID, UnitSmallName, UnitLargeName, " & _
                  " UnitSmallRatio, UnitLargeRatio, IsDefault)  Select m.MaterialID, us.UnitSmallName, ul.UnitLargeName, ur.UnitSmallRatio, ur.UnitLargeRatio, " & _
                  "0 From StockcardForMinimum" & staffID & " sf, Materials m, UnitSmall us, UnitLarge ul, UnitRatio ur Where sf.MaterialID NOT IN (" & _
-                  strTmp & ") AND sf.MaterialID = m.MaterialID AND " & _
+                  strStockMaterial & ") AND sf.MaterialID = m.MaterialID AND " & _
                  " m.UnitSmallID = us.UnitSmallID AND " & _
                  " ur.Deleted = 0 AND ur.UnitSmallID = us.UnitSmallID AND ur.UnitLargeID = ul.UnitLargeID "
         dbUtil.sqlExecute(strSql, objCnn)
