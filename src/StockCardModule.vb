@@ -832,7 +832,7 @@ Public Class StockCardModule
         Dim columnTotal As Decimal
         Dim unitRatio As Decimal
         Dim movementAmount As Decimal
-        Dim groupID As Integer
+        Dim currentGroupID As Integer
         Dim currentDeptID As Integer
         Dim materialID As Integer
         Dim viewDate As Date
@@ -923,12 +923,12 @@ Public Class StockCardModule
                 materialID = dtInitData.Rows(i).Item("MaterialID")
 
                 If orderingType = 0 Then
-                    If groupID <> dtInitData.Rows(i).Item("MaterialGroupID") Then
+                    If currentGroupID <> dtInitData.Rows(i).Item("MaterialGroupID") Then
                         stepText = "Get New Material Group : GroupName = " & dtInitData.Rows(i).Item("MaterialGroupName")
                         rowMaterialGroupName = DataRowForMaterialDataIntoStockcardDataTable(dtInitData.Rows(i).Item("MaterialGroupID"), dtInitData.Rows(i).Item("MaterialGroupCode"), dtInitData.Rows(i).Item("MaterialGroupName"), -1, "", "", -1, "", "", dtStockcardColumn, dtResult, False, True, 0, 0, 0)
                         dtResult.Rows.Add(rowMaterialGroupName)
 
-                        groupID = dtInitData.Rows(i).Item("MaterialGroupID")
+                        currentGroupID = dtInitData.Rows(i).Item("MaterialGroupID")
                     End If
                     If currentDeptID <> dtInitData.Rows(i).Item("MaterialDeptID") Then
                         stepText = "Get New Material Dept : DeptName = " & dtInitData.Rows(i).Item("MaterialDeptName")
