@@ -1503,7 +1503,6 @@ Public Class StockCardModule
                                                     ByRef dtStockData As DataTable, _
                                                     ByRef errorText As String) As Boolean
         Dim movementRow As Integer
-        Dim groupID As Integer
         Dim currentGroupID As Integer
         Dim currentDeptID As Integer
         Dim materialID As Integer
@@ -1578,7 +1577,6 @@ Public Class StockCardModule
             dtStockData = CreateDataTableForStockCardInOutAmount()
 
             movementRow = 0
-            groupID = 0
 
             stepText = "Start Insert Data Into DataTable For Stock InOut Amount"
             For i = 0 To dtInitData.Rows.Count - 1 'List All Material
@@ -2966,7 +2964,6 @@ Public Class StockCardModule
         Dim tmpDocCurrentStockInSmallUnit As Decimal
         Dim i As Integer
         Dim j As Integer
-        Dim alreadyUpdateAmount As Integer
         Dim rowsFound() As DataRow
         Dim viewStockType As Integer
 
@@ -2994,7 +2991,6 @@ Public Class StockCardModule
                                                                       currentStockCountDocID, currentStockCountDocShopID, 2, reportID)
         StockcardSQL.DropStockcardSummaryTempTable(dbUtil, docConn, reportID)
 
-        alreadyUpdateAmount = 0
         For i = 0 To dtResult.Rows.Count - 1
             'Check for already in document have an amount in stock different from database.
             needUpdateInDB = False
@@ -3065,7 +3061,6 @@ Public Class StockCardModule
                     dtResult.Rows(i).Item("ProductAmount") = -1
                 End If
                 dtResult.Rows(i).Item("UpdateInDB") = 1
-                alreadyUpdateAmount = alreadyUpdateAmount + 1
             End If
         Next
 
